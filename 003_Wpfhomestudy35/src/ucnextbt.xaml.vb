@@ -1,0 +1,6 @@
+''' <summary>
+''' The code-behind adds no members of its own.
+''' </summary>
+Public Class ucnextbt
+
+End Class
