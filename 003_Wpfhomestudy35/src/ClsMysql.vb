@@ -53,7 +53,7 @@ Public Class ClsMysql
                 ' Allow Zero Datetime makes date columns come back as MySqlDateTime, which is what
                 ' CmyDateStr and CmyDateTime take; Pooling=false opens a new physical connection
                 ' each time.
-                conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=203.0.113.10;" _
+                conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=" & WinServerIP & ";" _
                         & "user id=root;password=YOUR_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;Allow user variables=True;Pooling=false;"
                 conn.Open()
             End If
@@ -86,8 +86,8 @@ Public Class ClsMysql
     Sub Connection_103(Optional ByVal DbName As String = "qdb")
         Try
             If conn.State = 0 Then
-                conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=203.0.113.12;" _
-                                & "user id=YOUR_USER;password=YOUR_PASSWORD;port=33306;charset=utf8;Allow Zero Datetime=True;Allow user variables=True;Pooling=false;"
+                conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=" & Server103IP & ";" _
+                                & "user id=YOUR_USER;password=YOUR_PASSWORD;port=" & Server103Port & ";charset=utf8;Allow Zero Datetime=True;Allow user variables=True;Pooling=false;"
                 conn.Open()
             End If
         Catch ex As Exception
@@ -102,7 +102,7 @@ Public Class ClsMysql
     Sub ConnectionTorvania()
         Try
             If conn.State = 0 Then
-                conn.ConnectionString = "DATABASE=story2010;SERVER=203.0.113.13;" _
+                conn.ConnectionString = "DATABASE=story2010;SERVER=" & TorvaniaServerIP & ";" _
                         & "user id=YOUR_USER;password=YOUR_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;Allow user variables=True;"
             End If
 

@@ -11,7 +11,7 @@ Public Class ClsPostRecordSet
         mssql = 5
     End Enum
     Sub New(ServerIPadd As enum_Serveriplist, Dbname As String)
-        cwp = New ClsWebPost("http://203.0.113.186/onstudy/tothw.aspx")
+        cwp = New ClsWebPost("http://" & PostServerIP & "/onstudy/tothw.aspx")
         cwp.addParam("db", Dbname, False)
 
 

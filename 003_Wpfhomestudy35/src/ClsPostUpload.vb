@@ -7,7 +7,7 @@ Public Class ClsPostUpload
 
     Public Shared Sub UploadFilePost_To150(ByVal savebookpathidx As String, ByVal fileName As String)
 
-        Dim url As String = "http://203.0.113.150/bimg/upload.php?"
+        Dim url As String = "http://" & UploadServerIP & "/bimg/upload.php?"
 
         Dim cp As New Clswcp("<ENCRYPTION_KEY>")
         Dim param As String = String.Format("savepath={0}", savebookpathidx)
@@ -24,7 +24,7 @@ Public Class ClsPostUpload
 
     Public Shared Sub UploadFilePost_to186(savepath As String, fileName As String)
 
-        Dim url As String = "http://203.0.113.186/clsupload/clsupload.aspx?"
+        Dim url As String = "http://" & PostServerIP & "/clsupload/clsupload.aspx?"
 
         Dim cp As New Clswcp("<ENCRYPTION_KEY>")
         Dim param As String = String.Format("fioexestr={0}&savepath={1}", "upfile", cp.Encrypt(savepath))

@@ -209,7 +209,7 @@ Public Class ClsQdata
 
         If FC.FileReal(T) Then Return True
 
-        Dim wClient As New System.Net.WebClient : Dim HomeAddress As String = "http://203.0.113.10"
+        Dim wClient As New System.Net.WebClient : Dim HomeAddress As String = "http://" & WinServerIP
 
         FC.MakeDIR(My.Application.Info.DirectoryPath & "\data\" & BookPath & "\")
         If FC.PathExists(CW.OnlyFolderName(T)) = False Then FC.MakeDIR(CW.OnlyFolderName(T))
@@ -238,7 +238,7 @@ Public Class ClsQdata
         ' At least one image tag is needed. A failure clears the result but the loop goes on, so
         ' the other images are still fetched.
         If UBound(mArray) > 0 Then
-            Dim wClient As New System.Net.WebClient : Dim HomeAddress As String = "http://203.0.113.10/"
+            Dim wClient As New System.Net.WebClient : Dim HomeAddress As String = "http://" & WinServerIP & "/"
             For I As Integer = 0 To UBound(mArray)
                 Dim T = CW.GulFindOut(mArray(I), "=", ">")
                 If T <> "" AndAlso Not IsInsideFolder(My.Application.Info.DirectoryPath & "\data\" & BookPath & "\", My.Application.Info.DirectoryPath & "\data\" & BookPath & "\" & T) Then

@@ -95,7 +95,7 @@ Public Class ClsWebPost
             Return rStr.ReadToEnd()
 
         Catch ex As Exception
-            Windows.MessageBox.Show(ex.Message)
+            System.Windows.MessageBox.Show(ex.Message)
         End Try
 
 

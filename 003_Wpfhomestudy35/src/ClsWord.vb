@@ -797,7 +797,7 @@ Class ClsWord
     ''' For the tenths, 1103 Mod 60 is 23, and its last digit 3 is the tenths digit because 60 is a
     ''' multiple of 10. Hours are neither padded nor capped.
     ''' </summary>
-    Public Function sectime(ByVal txt, Optional ByRef Short_Renamed As Boolean = False) As String
+    Public Function sectime(ByVal txt As Object, Optional ByRef Short_Renamed As Boolean = False) As String
         '초를 포맷디 비교적 큰단위에서 작은단위의 포맷으로 변환
         Dim i As Integer
         sectime = ""
@@ -917,7 +917,7 @@ Class ClsWord
             txtLen = txtLen - Len(scrollLines(i))
         End While
     End Function
-    Public Function WordLineSort(ByRef txt As String, ByRef MAXchar) As String
+    Public Function WordLineSort(ByRef txt As String, ByRef MAXchar As Object) As String
         Dim i As Integer
         Dim Counter As String = ""
         Dim sortedArr() As String
@@ -943,7 +943,7 @@ Class ClsWord
     ''' "abc", "def" and "g" on separate lines. A CR already in the text resets the count instead of
     ''' adding a break.
     ''' </summary>
-    Public Function TextSortNew(ByRef txt As String, ByRef MAXchar) As String
+    Public Function TextSortNew(ByRef txt As String, ByRef MAXchar As Object) As String
 
 
         Dim i As Double

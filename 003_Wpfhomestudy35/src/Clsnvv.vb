@@ -71,7 +71,7 @@ Public Class Clsnvv
             Exit Sub
         End If
 
-        Dim url As String = "http://203.0.113.186/clsupload/clsupload.aspx?"
+        Dim url As String = "http://" & PostServerIP & "/clsupload/clsupload.aspx?"
         Dim cp As New Clswcy.Clswcp("<ENCRYPTION_KEY>")
         Dim param As String = String.Format("fioexestr={0}&savepath={1}", "upfile", cp.Encrypt(savepath))
         Dim client As New WebClient()
@@ -146,7 +146,7 @@ Public Class Clsnvv
         Try
 
             Dim mxapi As String = "<GOOGLE_API_KEY>"
-            Dim httpWReqest = DirectCast(WebRequest.Create(String.Format("https://texttospeech.googleapis.com/v1/text:synthesize?key={0}", mxapi)), HttpWebRequest)
+            Dim httpWReqest = DirectCast(WebRequest.Create(String.Format(TtsServerUrl & "/v1/text:synthesize?key={0}", mxapi)), HttpWebRequest)
             httpWReqest.ContentType = "application/json; charset=utf-8"
             httpWReqest.Method = "POST"
 

@@ -73,7 +73,7 @@ Class MainWindow
     End Sub
     Private Sub Rank_Show()
         lbqlist.Items.Clear()
-        Dim cwp As New ClsWebPost("http://203.0.113.10/onstudy/tothw.aspx")
+        Dim cwp As New ClsWebPost("http://" & WinServerIP & "/onstudy/tothw.aspx")
         cwp.addParam("exestr", "tot1wcy", False)
         cwp.addParam("sqstr", "select * from user  where power = 'student' and academy_idx= '" + academyidx_Tot + "' order by point desc, lemon desc limit 15;", True)
         Dim dt As DataTable = cwp.GetDt()
@@ -153,7 +153,7 @@ Class MainWindow
 
         If UBound(Arr) >= 0 Then
             Dim wc As New System.Net.WebClient
-            Dim hd As String = "http://203.0.113.10/"
+            Dim hd As String = "http://" & WinServerIP & "/"
             Dim imagefullname As String
             For i = 0 To UBound(Arr)
                 imagefullname = CW.GulFindOut(Arr(i), "=", ">")
@@ -861,7 +861,7 @@ Class MainWindow
     Public Function Splanupdate(Nowmmthod As String) As String
         If QdbAll_Dv.Count <> 0 Then
             If Tper >= 80 Then
-                Dim cwp As New ClsWebPost("http://203.0.113.10/run2.aspx")
+                Dim cwp As New ClsWebPost("http://" & WinServerIP & "/run2.aspx")
                 cwp.addParam("exestr", "regsplan", False)
                 cwp.addParam("uid", var_RealUsername, False)
 
@@ -1618,3 +1618,19 @@ Class MainWindow
 
     End Sub
 End Class
+''' <summary>
+''' Each field is Nothing when not supplied.
+''' </summary>
+Public Structure NewAppointmentEventArgs
+    Public StartDate As Date?
+    Public EndDate As Date?
+    Public CandidateId As Integer?
+    Public RequirementId As Integer?
+End Structure
+Public Structure MonthChangedEventArgs
+    ''' <summary>
+    ''' Unset fields hold Date.MinValue, since these dates aren't nullable.
+    ''' </summary>
+    Public OldDisplayStartDate As Date
+    Public NewDisplayStartDate As Date
+End Structure

@@ -77,13 +77,13 @@ Module ModBasic
 
     Function postdata(aspfilename As String, postDatastr As String) As String
         Try
-            Dim postReq As WebRequest = WebRequest.Create(New Uri("http://203.0.113.10/onstudy/" & aspfilename))
+            Dim postReq As WebRequest = WebRequest.Create(New Uri("http://" & WinServerIP & "/onstudy/" & aspfilename))
             postReq.Method = "POST"
-            Dim postData As Byte() = Encoding.UTF8.GetBytes(postDatastr)
+            Dim postBytes As Byte() = Encoding.UTF8.GetBytes(postDatastr)
             postReq.ContentType = "application/x-www-form-urlencoded"
-            postReq.ContentLength = postData.Length
+            postReq.ContentLength = postBytes.Length
             Dim reqStream As Stream = postReq.GetRequestStream()
-            reqStream.Write(postData, 0, postData.Length)
+            reqStream.Write(postBytes, 0, postBytes.Length)
             reqStream.Close()
             Dim postResp As WebResponse = postReq.GetResponse()
             reqStream = postResp.GetResponseStream()
@@ -99,12 +99,12 @@ Module ModBasic
     Sub AutoUpdate()
         Try
             Dim client As New WebClient
-            Dim reader As New StreamReader(client.OpenRead("http://203.0.113.10/imtonstudyver.txt"))
+            Dim reader As New StreamReader(client.OpenRead("http://" & WinServerIP & "/imtonstudyver.txt"))
             Dim Versionstr As String
             Versionstr = reader.ReadToEnd
             reader.Close()
             Dim exePath As String
-            exePath = "http://203.0.113.10/"
+            exePath = "http://" & WinServerIP & "/"
             If Versionstr <> "" AndAlso (Not (Val(Versionstr) = Val(Version_str)) And Val(Versionstr) > 0) Then
                 client.DownloadFile(exePath & "imtonstup1" & "-" & Versionstr & ".exe", My.Application.Info.DirectoryPath & "\tempup.exe")
                 If FC.FileReal(My.Application.Info.DirectoryPath & "\AutoUpdateI.exe") Then
@@ -170,7 +170,7 @@ Module ModBasic
     End Function
 
     'dbnulll null자체가 변수일때 처리 
-    Function DbNT(dbvalue, Optional ReuturnStr As String = "") As String
+    Function DbNT(dbvalue As Object, Optional ReuturnStr As String = "") As String
         If (dbvalue IsNot DBNull.Value) And (dbvalue IsNot Nothing) Then
             DbNT = CStr(dbvalue)
         Else

@@ -24,7 +24,7 @@ Public Class UCmaskbox
     Public hintoff As Boolean = False
     Public ucscmom As UCstudymasterline
 
-    Private Sub tbstuinput_GotFocus(sender As Object, e As Windows.RoutedEventArgs) Handles tbstuinput.GotFocus
+    Private Sub tbstuinput_GotFocus(sender As Object, e As System.Windows.RoutedEventArgs) Handles tbstuinput.GotFocus
         CheckHintCount = 0
     End Sub
 
@@ -149,7 +149,7 @@ Public Class UCmaskbox
             RaiseEvent EvPointUP(2 * cntword)
             Tset.Mod_Tset.OCnt += 1
             If ucscmom Is Nothing = False Then
-                ucscmom.tbkor.Visibility = Windows.Visibility.Visible
+                ucscmom.tbkor.Visibility = System.Windows.Visibility.Visible
             End If
         End If
         OkPercent = okps

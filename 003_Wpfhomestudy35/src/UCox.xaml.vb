@@ -15,14 +15,14 @@ Public Class ucox
             ' 1 shows imgO, 2 shows imgX, any other value hides both.
             Select Case value
                 Case 1
-                    imgO.Visibility = Windows.Visibility.Visible
-                    imgX.Visibility = Windows.Visibility.Collapsed
+                    imgO.Visibility = System.Windows.Visibility.Visible
+                    imgX.Visibility = System.Windows.Visibility.Collapsed
                 Case 2
-                    imgO.Visibility = Windows.Visibility.Collapsed
-                    imgX.Visibility = Windows.Visibility.Visible
+                    imgO.Visibility = System.Windows.Visibility.Collapsed
+                    imgX.Visibility = System.Windows.Visibility.Visible
                 Case Else
-                    imgO.Visibility = Windows.Visibility.Collapsed
-                    imgX.Visibility = Windows.Visibility.Collapsed
+                    imgO.Visibility = System.Windows.Visibility.Collapsed
+                    imgX.Visibility = System.Windows.Visibility.Collapsed
             End Select
             ' Stored as an Integer, so fractional values are rounded.
             ValueProperty = value

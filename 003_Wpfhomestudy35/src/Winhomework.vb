@@ -227,7 +227,7 @@ Partial Public Class Winhomework
             End If
             If DbNT(nr("snd"), "") = "" Then
                 If searchtext <> "" And Not FC.FileReal($"{My.Application.Info.DirectoryPath}\Data\WordSound\{Mid(searchtext, 1, 1)}\{searchtext}.wma") And FC.FileReal($"{My.Application.Info.DirectoryPath}\Data\WordSound\{Mid(searchtext, 1, 1)}\{searchtext}.mp3") Then
-                    Dim url As String = String.Format("http://203.0.113.30/media/WordSound/{1}/{0}.mp3", searchtext, searchtext.Substring(0, 1))
+                    Dim url As String = String.Format("http://" & MediaServerIP & "/media/WordSound/{1}/{0}.mp3", searchtext, searchtext.Substring(0, 1))
                     Dim getise As Boolean
                     Try
                         Dim req As System.Net.WebRequest = System.Net.WebRequest.Create(url)
@@ -251,7 +251,7 @@ Partial Public Class Winhomework
                 End If
             End If
             If searchtext <> "" And Not FC.FileReal($"{My.Application.Info.DirectoryPath}\Data\WordSound\{Mid(searchtext, 1, 1)}\{searchtext}.mp3") Then
-                Dim url As String = String.Format("http://203.0.113.30/media/WordSound/{1}/{0}.mp3", searchtext, searchtext.Substring(0, 1))
+                Dim url As String = String.Format("http://" & MediaServerIP & "/media/WordSound/{1}/{0}.mp3", searchtext, searchtext.Substring(0, 1))
                 Dim getise As Boolean
                 Try
                     Dim req As System.Net.WebRequest = System.Net.WebRequest.Create(url)
@@ -663,7 +663,7 @@ Partial Public Class Winhomework
                     End If
                 End If
 
-                Dim voceurl As String = "http://203.0.113.30/ttsdata/" & PreSchoolId_Var & "/"
+                Dim voceurl As String = "http://" & MediaServerIP & "/ttsdata/" & PreSchoolId_Var & "/"
                 Dim savefolder As String = $"{My.Application.Info.DirectoryPath}\data\"
                 Dim ns As New Clsnvv
                 If IO.Directory.Exists(savefolder & "\tts\") = False Then
@@ -700,7 +700,7 @@ Partial Public Class Winhomework
     Private Function totmediadn(mod_id As String, mod_idx As String, academyidx As Integer) As DataTable
         Dim searchstring As String = ""
         searchstring = $"mod_id={mod_id}&mod_idx={mod_idx}&acidx={academyidx}"
-        Dim receivetext As String = postdataurl("http://203.0.113.20/app/mod/bc/filelist.xml.php", searchstring)
+        Dim receivetext As String = postdataurl("http://" & Tot1ServerIP & "/app/mod/bc/filelist.xml.php", searchstring)
         Try
             Dim ds As New DataSet
             Dim strd As New IO.StringReader(receivetext)

@@ -137,7 +137,7 @@ Public Class msRecordSet
     End Function
 
     Public Function OpenAutoSQl(SQLstr As String) As Boolean
-        Connection("PROVIDER=SQLOLEDB;server=203.0.113.10;database=fsboard;uid=YOUR_USER;pwd=YOUR_PASSWORD;")
+        Connection("PROVIDER=SQLOLEDB;server=" & WinServerIP & ";database=fsboard;uid=YOUR_USER;pwd=YOUR_PASSWORD;")
         OpenAutoSQl = OpenRecordSet(SQLstr)
 
     End Function

@@ -11,6 +11,7 @@ Class WdLogin
 
     Dim SAlertStr As String
     Private Sub wdlogin_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        LoadServerSettings(My.Application.Info.DirectoryPath & "\set.ini")
         AutoUpdate()
         TbUserID.Text = Cini.ReadValue(My.Application.Info.DirectoryPath & "\set.ini", "School", "PreloginID", "")
         If UBound(Command().Split("|")) > 0 Then

@@ -34,6 +34,8 @@ Module Mod_Tset
     Public TeacherMode As Boolean = False
     Public ds_mylist As New DataSet
     Public StateNow As enumnowmode = enumnowmode.문제풀이
+    Public stuarry(), stuarry2(), stuarry3(), stuarry4(), stuarry5(), stuarry6(), stuarry7(), stuarry8(), stuarry9() As String
+    Public wp As wordpractice
 
     Public QdbAll As DataTable
     Public QdbAll_Dv As DataView
