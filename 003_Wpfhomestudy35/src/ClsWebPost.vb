@@ -49,6 +49,7 @@ Public Class ClsWebPost
         paramcol.Clear()
 
         Dim Rstr As String = postdata(ServerUrl, GPostStr)
+        If Rstr Is Nothing Then Return Nothing
         Dim ds1 As New DataSet()
         Try
             If Rstr <> "" Then

@@ -358,7 +358,7 @@ Class MainWindow
         inText_html = Replace(inText_html, "➁", Get_RoundNum(2))
         inText_html = Replace(inText_html, "➂", Get_RoundNum(3))
         inText_html = Replace(inText_html, "➃", Get_RoundNum(4))
-        inText_html = Replace(inText_html, "⑤", Get_RoundNum(5))
+        inText_html = Replace(inText_html, "➄", Get_RoundNum(5))
 
         Dim ansText As String = ""
         If InStr(inText_html, "①") > 0 Then
@@ -683,7 +683,8 @@ Class MainWindow
                     vocamain.btNext.Visibility = Visibility.Visible
                 End If
                 Dim NowAnstr As String = CW.RemoveSpecialCharacters(nowTempQans)
-                If InStr(NowAnstr.ToLower.Replace(" ", "").Replace(",", ""), Sans.ToLower) > 0 And Sans <> "" And Sans.Length >= NowAnstr.ToLower.Replace(" ", "").Replace(",", "").Length Then
+                Dim SansClean As String = CW.RemoveSpecialCharacters(Sans)
+                If InStr(NowAnstr.ToLower.Replace(" ", "").Replace(",", ""), SansClean.ToLower) > 0 And SansClean <> "" And SansClean.Length >= NowAnstr.ToLower.Replace(" ", "").Replace(",", "").Length Then
 
                     My.Computer.Audio.Play(My.Resources.right, AudioPlayMode.Background)
                     If DbBool(nowqdtr("Checked")) = False Then
@@ -1023,7 +1024,8 @@ Class MainWindow
                 End Select
                 If rs.OpenSql(sq, False) = False Then
                     Dim csw As New Clswcy.Clswcp("<ENCRYPTION_KEY>")
-                    IO.File.AppendAllText(My.Application.Info.DirectoryPath + "\temp\up.sq", csw.Encrypt(sq))
+                    IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath + "\temp\")
+                    IO.File.AppendAllText(My.Application.Info.DirectoryPath + "\temp\up.sq", csw.Encrypt(sq) & vbCrLf)
                     MsgBox("숙제저장 실패!")
 
                 End If

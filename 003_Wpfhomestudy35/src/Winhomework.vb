@@ -598,21 +598,26 @@ Partial Public Class Winhomework
         Try
             If IO.File.Exists($"{My.Application.Info.DirectoryPath}\temp\up.sq") Then
 
-                Dim cq As New Clswcp("YOUR_ENCRYPTION_KEY")
-                Dim ciphertext As String = IO.File.ReadAllText($"{My.Application.Info.DirectoryPath}\temp\up.sq")
-                ciphertext = cq.Decrypt(ciphertext)
+                Dim cq As New Clswcp("<ENCRYPTION_KEY>")
+                Dim unsent As New List(Of String)
+                For Each ciphertext As String In IO.File.ReadAllLines($"{My.Application.Info.DirectoryPath}\temp\up.sq")
+                    If ciphertext = "" Then Continue For
 
-                Dim cp As ClsPostRecordSet
+                    Dim cp As ClsPostRecordSet
 
-                If Tot2ServerIP = "203.0.113.20" Then
-                    cp = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot2, "store")
-                Else
-                    cp = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot3, "store")
-                End If
-                If cp.OpenSql(ciphertext) Then
+                    If Tot2ServerIP = "203.0.113.20" Then
+                        cp = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot2, "store")
+                    Else
+                        cp = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot3, "store")
+                    End If
+                    If cp.OpenSql(cq.Decrypt(ciphertext)) = False Then unsent.Add(ciphertext)
+                    cp.close()
+                Next
+                If unsent.Count = 0 Then
                     IO.File.Delete($"{My.Application.Info.DirectoryPath}\temp\up.sq")
+                Else
+                    IO.File.WriteAllLines($"{My.Application.Info.DirectoryPath}\temp\up.sq", unsent)
                 End If
-                cp.close()
             End If
         Catch ex As Exception
             IO.File.Delete($"{My.Application.Info.DirectoryPath}\temp\up.sq")

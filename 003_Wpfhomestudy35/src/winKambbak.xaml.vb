@@ -134,6 +134,7 @@ Public Class Winkkambbak
         NowDt.Stop()
         Me.Hide()
         pna.Dipose()
+        pna = Nothing
     End Sub
 
     Private Sub sbinterval_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles sbinterval.ValueChanged

@@ -122,6 +122,7 @@ namespace WpfApp1.Tests
         public void GulFindOut_with_the_same_word_twice_returns_everything_from_it()
         {
             Assert.Equal("|b|c", "a|b|c".GulFindOut("|", "|"));
+            Assert.Equal("|b|", "|b|".GulFindOut("|", "|"));
         }
 
         [Fact]
@@ -143,6 +144,7 @@ namespace WpfApp1.Tests
         public void Linetrim_drops_blank_lines()
         {
             Assert.Equal("a\nb", "a\n\n \t \nb".linetrim());
+            Assert.Equal("a", "\na\n".linetrim());
         }
 
         [Fact]
@@ -164,6 +166,7 @@ namespace WpfApp1.Tests
         public void StripTag_removes_tags()
         {
             Assert.Equal("link and bold", "<a href='x'>link</a> and <b>bold</b>".StripTag());
+            Assert.Equal("x>yz", "x>y<b>z".StripTag());
         }
 
         [Fact]

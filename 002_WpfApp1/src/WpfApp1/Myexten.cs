@@ -261,7 +261,7 @@ namespace WpfApp1
             if (startnum >= 0) 
                 endnum = sourcetext.IndexOf(lastword,sourcetext.IndexOf(firstword,0));
 
-            if (startnum >=0 & endnum>0)
+            if (startnum >=0 & endnum>=0)
             {
                 if (startnum >= endnum) 
                     return sourcetext.Substring(startnum);
@@ -296,7 +296,7 @@ namespace WpfApp1
 
                 if (lines[i].Trim().DnExist())
                 {
-                    if (i == 0) linetxt = lines[i]; else linetxt = linetxt + "\n" + lines[i];
+                    if (linetxt.Length == 0) linetxt = lines[i]; else linetxt = linetxt + "\n" + lines[i];
                 }
             }
 
@@ -332,7 +332,7 @@ namespace WpfApp1
             for(onnum=0;onnum<splits.Length;onnum++)
             {
                 onstr=splits[onnum];
-                if (onstr.Contains(">"))
+                if (onnum > 0 && onstr.Contains(">"))
                 {
                     if (onstr.IndexOf(">")<onstr.Length )
                         onstr = onstr.Substring(onstr.IndexOf(">")+1,onstr.Length-onstr.IndexOf(">")-1);
