@@ -1,45 +1,264 @@
+Imports System.Reflection
+Imports System.Runtime.CompilerServices
 Imports MySql.Data.MySqlClient
 Imports MySql.Data.Types
 Imports Wpfhomestudy35
+
+''' <summary>
+''' ClsMysql and RecordSet against the local MariaDB, on userstore.result rows keyed by a userid
+''' unique to each test; Dispose deletes them. Not covered, only read: ClsMysql.Connection,
+''' Connection2, ConnectionTorvania, RecordSet.ConnectionMjb, OpenOneShot, OpenAutoSQl, LoadXml
+''' (they read ModBasic fields), and every error path (they show a MsgBox).
+''' </summary>
 Public Class DataTests
-    <Fact>
-    Public Sub Probe()
-        Dim o As New Text.StringBuilder
-        o.AppendLine("culture=" & Globalization.CultureInfo.CurrentCulture.Name)
-        Dim id = "dt" & Guid.NewGuid.ToString("N").Substring(0, 12)
-        Dim cs = "DATABASE=userstore;SERVER=127.0.0.1;user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;"
-        Using cn As New MySqlConnection(cs)
+    Implements IDisposable
+
+    Private Const CsUserstore As String = "DATABASE=userstore;SERVER=127.0.0.1;user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;"
+    Private Const CsQdb As String = "DATABASE=qdb;SERVER=127.0.0.1;user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;"
+    Private ReadOnly Uid As String = "dt" & Guid.NewGuid().ToString("N").Substring(0, 16)
+
+    Public Sub New()
+        ModServer.Server103IP = "127.0.0.1"
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Exec("DELETE FROM result WHERE userid = @id")
+    End Sub
+
+    ''' <summary>
+    ''' ClsMysql's constructor reads ModBasic.PreSchoolId_Tot2IP (ClsMysql.vb:192), which runs the
+    ''' WPF-bound module initializer. The instance is made without it, and the one private field
+    ''' the field initializers would set (the connection) is supplied.
+    ''' </summary>
+    Private Shared Function NewClsMysql() As ClsMysql
+        Dim c = CType(RuntimeHelpers.GetUninitializedObject(GetType(ClsMysql)), ClsMysql)
+        GetType(ClsMysql).GetField("conn", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(c, New MySqlConnection)
+        c.myDset = New DataSet
+        c.myDTable = New DataTable
+        Return c
+    End Function
+
+    Private Function Exec(sql As String) As Object
+        Using cn As New MySqlConnection(CsUserstore)
             cn.Open()
-            Dim cmd As New MySqlCommand("insert into result (userid, mark, ctime, BookName) values (@id, 0, '0000-00-00 00:00:00', 'A'), (@id, 5, NULL, 'B')", cn)
-            cmd.Parameters.AddWithValue("@id", id)
-            cmd.ExecuteNonQuery()
+            Using cmd As New MySqlCommand(sql, cn)
+                cmd.Parameters.AddWithValue("@id", Uid)
+                Return cmd.ExecuteScalar()
+            End Using
         End Using
+    End Function
+
+    Private Function OpenOwnRows(Optional cs As String = CsUserstore) As RecordSet
         Dim rs As New RecordSet
-        rs.Connection(cs)
-        rs.OpenRecordSet("select * from result where userid = '" & id & "' order by idx")
-        Dim z = rs("ctime")
-        o.AppendLine("z type " & z.GetType.FullName & " valid=" & CType(z, MySqlDateTime).IsValidDateTime & " null=" & CType(z, MySqlDateTime).IsNull & " str=" & z.ToString)
-        o.AppendLine("mydt=" & rs.MyDt(CType(z, MySqlDateTime)).ToString("o"))
-        Try : o.AppendLine("getdt=" & CType(z, MySqlDateTime).GetDateTime) : Catch ex As Exception : o.AppendLine("getdt ex " & ex.GetType.FullName) : End Try
-        rs.FindFirst("mark", 0)
-        o.AppendLine("find0 nomatch=" & rs.NoMatch & " idx=" & rs.AbsolutePosition)
-        rs.FindFirst("mark", 5)
-        o.AppendLine("find5 nomatch=" & rs.NoMatch & " idx=" & rs.AbsolutePosition)
-        rs.FindFirst("BookName", "")
-        o.AppendLine("find'' nomatch=" & rs.NoMatch & " idx=" & rs.AbsolutePosition)
+        Assert.True(rs.Connection(cs))
+        Assert.True(rs.OpenRecordSet($"SELECT * FROM result WHERE userid = '{Uid}' ORDER BY idx"))
+        Return rs
+    End Function
+
+    Private Sub InsertMarks()
+        Exec("INSERT INTO result (userid, mark, BookName) VALUES (@id, 1, 'A'), (@id, 2, 'B'), (@id, 3, 'A'), (@id, 4, 'A'), (@id, 5, NULL)")
+    End Sub
+
+    ' ---- ClsMysql ----
+
+    <Fact>
+    Public Sub SaveResultStyleInsertIntoUserstoreShowsThroughQdbView()
+        Dim writer = NewClsMysql()
+        writer.Connection_103("userstore")
+        Dim sql = $"INSERT INTO result (userid, mark, studytime, ctime, SchooTopID, ClassName, OCnt, XCnt, TCnt, getpoint, BookName, pg, bookcode, NameIndex) VALUES('{Uid}', 17, 300, now(), 'sch', 'cls', 17, 3, 20, 8.5, 'Book1', 2, 7, 'n1');"
+        Assert.True(writer.OpenRecordSetMy(sql, "Table", "", ""))
+        writer.CloseRecordSet()
+
+        Dim reader = NewClsMysql()
+        reader.Connection_103("qdb")
+        Assert.True(reader.OpenRecordSetMy($"SELECT mark, TCnt, BookName, ctime FROM result WHERE userid = '{Uid}'", "Table", "", ""))
+        Assert.Equal(1, reader.myDTable.Rows.Count)
+        Dim row = reader.myDTable.Rows(0)
+        Assert.Equal(17, CInt(row("mark")))
+        Assert.Equal("Book1", CStr(row("BookName")))
+        Assert.InRange(reader.CmyDateTime(CType(row("ctime"), MySqlDateTime)), Now.AddMinutes(-5), Now.AddMinutes(5))
+        reader.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub Connection103OnAnOpenInstanceKeepsTheFirstDatabase()
+        Dim c = NewClsMysql()
+        c.Connection_103("userstore")
+        c.Connection_103("qdb")
+        Assert.True(c.OpenRecordSetMy("SELECT DATABASE() AS db"))
+        Assert.Equal("userstore", CStr(c.myDTable.Rows(0)("db")))
+        c.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub UpdateMyWritesEditedAndDeletedRowsBack()
+        InsertMarks()
+        Dim c = NewClsMysql()
+        c.Connection_103("userstore")
+        Assert.True(c.OpenRecordSetMy($"SELECT * FROM result WHERE userid = '{Uid}' ORDER BY idx"))
+        c.myDTable.Rows(0)("mark") = 99
+        c.myDTable.Rows(1).Delete()
+        c.UpdateMy()
+        c.CloseRecordSet()
+
+        Assert.Equal("99,3,4,5", CStr(Exec("SELECT GROUP_CONCAT(mark ORDER BY idx) FROM result WHERE userid = @id")))
+    End Sub
+
+    <Fact>
+    Public Sub ZeroDateRendersAsTextButDoesNotConvertToDate()
+        Exec("INSERT INTO result (userid, ctime) VALUES (@id, '0000-00-00 00:00:00')")
+        Dim c = NewClsMysql()
+        c.Connection_103("userstore")
+        Assert.True(c.OpenRecordSetMy($"SELECT ctime FROM result WHERE userid = '{Uid}'"))
+        Dim zero = CType(c.myDTable.Rows(0)("ctime"), MySqlDateTime)
+        c.CloseRecordSet()
+
+        Assert.False(zero.IsNull)
+        Assert.Contains("0000", c.CmyDateStr(zero))
+        ' The 1900-01-01 fallback covers IsNull only; a zero date throws.
+        Assert.Throws(Of MySqlConversionException)(Function() c.CmyDateTime(zero))
+        ' RecordSet.MyDt turns the same value into the default Date instead.
+        Assert.Equal(New Date(), New RecordSet().MyDt(zero))
+    End Sub
+
+    ' ---- RecordSet ----
+
+    <Fact>
+    Public Sub AddNewThenUpdateInsertsTheRow()
+        Dim rs = OpenOwnRows()
+        ' An empty result opens at index -1: BOF, with fields reading Nothing.
+        Assert.True(rs.BOF)
+        Assert.Null(rs("mark"))
+
         rs.AddNew()
-        rs("userid") = id : rs("mark") = 9
-        o.AppendLine("upd=" & rs.Update())
+        rs("userid") = Uid
+        rs("mark") = 42
+        rs("BookName") = "새책"
+        Assert.True(rs.Update())
+
+        rs.CloseRecordSet()
+        Assert.Equal("42 새책", CStr(Exec("SELECT GROUP_CONCAT(mark, ' ', BookName) FROM result WHERE userid = @id")))
+    End Sub
+
+    <Fact>
+    Public Sub EditingTheCurrentRowThenUpdateWritesItAndRequerySeesIt()
+        InsertMarks()
+        Dim rs = OpenOwnRows()
+        rs.MoveNext()
+        rs("mark") = 77
+        Assert.True(rs.Update())
+        Exec("INSERT INTO result (userid, mark) VALUES (@id, 6)")
+
+        Assert.True(rs.Requery())
+        Assert.Equal(6, rs.RecordsCount)
+        rs.MoveNext()
+        Assert.Equal(77, CInt(rs("mark")))
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub FindFirstStopsOnFirstMatchAndCountsAllFindNextWalksOn()
+        InsertMarks()
+        Dim rs = OpenOwnRows()
+        rs.FindFirst("BookName", "A")
+        Assert.False(rs.NoMatch)
+        Assert.Equal(1, CInt(rs("mark")))
+        Assert.Equal(3, rs.RecordsFound)
+
+        rs.FindNext("BookName", "A")
+        Assert.Equal(3, CInt(rs("mark")))
+        rs.FindNext("BookName", "A")
+        Assert.Equal(4, CInt(rs("mark")))
+        rs.FindNext("BookName", "A")
+        Assert.True(rs.NoMatch)
+        Assert.True(rs.EOF)
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub FindLastStopsOnLastMatchAndFindPreviousEndsAtBof()
+        InsertMarks()
+        Dim rs = OpenOwnRows()
+        rs.FindLast("BookName", "A")
+        Assert.Equal(4, CInt(rs("mark")))
+        Assert.Equal(3, rs.RecordsFound)
+
+        rs.FindPrevious("BookName", "A")
+        Assert.Equal(3, CInt(rs("mark")))
+        rs.FindPrevious("BookName", "A")
+        rs.FindPrevious("BookName", "A")
+        Assert.True(rs.NoMatch)
+        Assert.True(rs.BOF)
+        Assert.Null(rs("mark"))
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub FindFirstWithNothingLocatesTheNullCellAndAnAbsentValueLeavesNoMatch()
+        InsertMarks()
+        Dim rs = OpenOwnRows()
+        rs.FindFirst("BookName", Nothing)
+        Assert.False(rs.NoMatch)
+        Assert.Equal(5, CInt(rs("mark")))
+
+        rs.FindFirst("BookName", "Z")
+        Assert.True(rs.NoMatch)
+        Assert.Equal(0, rs.RecordsFound)
+        Assert.True(rs.EOF)
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub MoveNextRunsToEofAndMoveFirstAndMovePreviousReturn()
+        InsertMarks()
+        Dim rs = OpenOwnRows()
+        Dim marks As New List(Of Integer)
+        Do Until rs.EOF
+            marks.Add(CInt(rs("mark")))
+            rs.MoveNext()
+        Loop
+        Assert.Equal({1, 2, 3, 4, 5}, marks)
+        Assert.Null(rs("mark"))
+
+        rs.MoveFirst()
+        Assert.Equal(1, CInt(rs("mark")))
         rs.MoveLast()
-        o.AppendLine("new idx=" & If(rs("idx"), "nothing").ToString & " count=" & rs.RecordsCount)
-        Using cn As New MySqlConnection(cs)
-            cn.Open()
-            Dim cmd As New MySqlCommand("select group_concat(idx) from result where userid=@id", cn)
-            cmd.Parameters.AddWithValue("@id", id)
-            o.AppendLine("db idx=" & cmd.ExecuteScalar().ToString)
-            cmd.CommandText = "delete from result where userid=@id"
-            cmd.ExecuteNonQuery()
-        End Using
-        Throw New Exception(o.ToString)
+        Assert.Equal(5, CInt(rs("mark")))
+        rs.MoveFirst()
+        rs.MovePrevious()
+        Assert.True(rs.BOF)
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionSwitchesDatabaseAndCloseRecordSetStopsOpenUntilReconnected()
+        Dim rs As New RecordSet
+        Assert.True(rs.Connection(CsUserstore))
+        Assert.True(rs.OpenRecordSet("SELECT DATABASE() AS db"))
+        Assert.Equal("userstore", CStr(rs("db")))
+        Assert.True(rs.Connection(CsQdb))
+        Assert.True(rs.OpenRecordSet("SELECT DATABASE() AS db"))
+        Assert.Equal("qdb", CStr(rs("db")))
+
+        rs.CloseRecordSet()
+        Assert.False(rs.OpenRecordSet("SELECT 1"))
+        Assert.True(rs.Connection(CsQdb))
+        Assert.True(rs.OpenRecordSet("SELECT DATABASE() AS db"))
+        Assert.Equal("qdb", CStr(rs("db")))
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub MysqlDateChageMovesDateColumnsToTheEndAsDateTimeKeepingNulls()
+        Exec("INSERT INTO result (userid, mark, ctime) VALUES (@id, 1, '2024-03-05 14:05:30'), (@id, 2, NULL)")
+        Dim rs = OpenOwnRows(CsQdb)
+        rs.mysqlDateChage()
+        Dim cols = rs.dtable.Columns
+        Assert.Equal("ctime", cols(cols.Count - 1).ColumnName)
+        Assert.Equal(GetType(Date), cols("ctime").DataType)
+        Assert.Equal(New Date(2024, 3, 5, 14, 5, 30), CDate(rs("ctime")))
+        rs.MoveNext()
+        Assert.IsType(Of DBNull)(rs("ctime"))
+        rs.CloseRecordSet()
     End Sub
 End Class
