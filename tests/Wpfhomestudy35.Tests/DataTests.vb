@@ -81,6 +81,21 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub ResultSummaryResourceGivesOneRowPerBookWithItsRate()
+        Exec("INSERT INTO result (userid, mark, TCnt, studytime, ctime, BookName) VALUES (@id, 2, 4, 60, now(), 'A'), (@id, 3, 4, 30, now(), 'A'), (@id, 1, 2, 10, now(), 'B')")
+        ' The dates as ToShortDateString gives them under Windows' Korean locale.
+        Dim c = NewClsMysql()
+        c.Connection_103("userstore")
+        Dim sql = String.Format(Global.Wpfhomestudy35.My.Resources.sqlAllOnlyStuRank, Uid, Now.AddMonths(-1).ToString("yyyy-MM-dd"), Now.AddDays(1).ToString("yyyy-MM-dd"))
+        Assert.True(c.OpenRecordSetMy(sql, "Table", "", ""))
+        Dim rows = c.myDTable.Select("", "제목")
+        Assert.Equal(2, rows.Length)
+        Assert.Equal({"A", "63%", "8", "5", "90"}, {CStr(rows(0)("제목")), CStr(rows(0)("정답률")), CStr(rows(0)("전체")), CStr(rows(0)("점수")), CStr(rows(0)("분"))})
+        Assert.Equal("50%", CStr(rows(1)("정답률")))
+        c.CloseRecordSet()
+    End Sub
+
+    <Fact>
     Public Sub Connection103OnAnOpenInstanceKeepsTheFirstDatabase()
         Dim c = NewClsMysql()
         c.Connection_103("userstore")
