@@ -96,7 +96,7 @@ Public Class ClsWebPost
             Return rStr.ReadToEnd()
 
         Catch ex As Exception
-            System.Windows.MessageBox.Show(ex.Message)
+            MsgBox(ex.Message)
         End Try
 
 

@@ -343,9 +343,9 @@ Module Program
             json = JsonDocument.Parse(sr.ReadToEnd())
         End Using
         Dim text = json.RootElement.GetProperty("input").GetProperty("text").GetString()
-        Dim lang = "en-US", encodingName = "MP3", prop As JsonElement
-        If json.RootElement.TryGetProperty("voice", prop) AndAlso prop.TryGetProperty("languageCode", prop) Then lang = prop.GetString()
-        If json.RootElement.TryGetProperty("audioConfig", prop) AndAlso prop.TryGetProperty("audioEncoding", prop) Then encodingName = prop.GetString()
+        Dim lang = "en-US", encodingName = "MP3", part, value As JsonElement
+        If json.RootElement.TryGetProperty("voice", part) AndAlso part.TryGetProperty("languageCode", value) Then lang = value.GetString()
+        If json.RootElement.TryGetProperty("audioConfig", part) AndAlso part.TryGetProperty("audioEncoding", value) Then encodingName = value.GetString()
         Dim wantMp3 = Not encodingName.Equals("LINEAR16", StringComparison.OrdinalIgnoreCase)
         Dim espeak = FindExe("espeak-ng"), lame = FindExe("lame")
         If espeak Is Nothing OrElse (wantMp3 AndAlso lame Is Nothing) Then
@@ -372,8 +372,8 @@ Module Program
     End Sub
 
     Private Function FindExe(name As String) As String
-        For Each dir In If(Environment.GetEnvironmentVariable("PATH"), "").Split(Path.PathSeparator)
-            If dir <> "" AndAlso File.Exists(Path.Combine(dir, name)) Then Return Path.Combine(dir, name)
+        For Each folder In If(Environment.GetEnvironmentVariable("PATH"), "").Split(Path.PathSeparator)
+            If folder <> "" AndAlso File.Exists(Path.Combine(folder, name)) Then Return Path.Combine(folder, name)
         Next
         Return Nothing
     End Function
