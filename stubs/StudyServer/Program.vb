@@ -8,14 +8,14 @@
 ' reads that as a failure (ClsWebPost.GetDt returns Nothing, DataTable.ReadXml throws), while an
 ' HTTP error status would make it show a message box and go on with an empty answer.
 Module Program
-    Private ReadOnly Settings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly Ini As New IniFileVbTest.IniFile
     Private FilesRoot As String
     Private Ip2 As String
     Private ReadOnly SafeName As New RegularExpressions.Regex("^[A-Za-z0-9_]+$")
 
     Sub Main(args As String())
         Dim iniPath = Path.GetFullPath(If(args.Length > 0, args(0), "server.ini"))
-        LoadIni(iniPath)
+        Ini.Load(iniPath)
         FilesRoot = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(iniPath), Setting("Server", "files", "files")))
         Directory.CreateDirectory(FilesRoot)
         Ip2 = Setting("Server", "ip2", "127.0.0.1")
@@ -29,24 +29,10 @@ Module Program
         Loop
     End Sub
 
-    ' ---- settings (INI like the client's set.ini: [Section] then key=value) ----
-    Private Sub LoadIni(iniPath As String)
-        Dim section = ""
-        For Each raw In File.ReadAllLines(iniPath)
-            Dim line = raw.Trim()
-            If line = "" OrElse line.StartsWith(";") OrElse line.StartsWith("#") Then Continue For
-            If line.StartsWith("[") AndAlso line.EndsWith("]") Then
-                section = line.Substring(1, line.Length - 2).Trim()
-            ElseIf line.Contains("=") Then
-                Dim eq = line.IndexOf("="c)
-                Settings(section & "." & line.Substring(0, eq).Trim()) = line.Substring(eq + 1).Trim()
-            End If
-        Next
-    End Sub
-
+    ' ---- settings (INI like the client's set.ini, read with the stubs' IniFile) ----
     Private Function Setting(section As String, key As String, fallback As String) As String
-        Dim v As String = Nothing
-        Return If(Settings.TryGetValue(section & "." & key, v) AndAlso v <> "", v, fallback)
+        Dim v = Ini.GetKeyValue(section, key)
+        Return If(v <> "", v, fallback)
     End Function
 
     Private Function ConnStr(database As String) As String
