@@ -1,5 +1,5 @@
 ''' <summary>
-''' One ranking row: rank text, name(nick), today's and this month's points from a user row.
+''' One ranking row: rank text, name(nick), today's points and the points the ranking is ordered by.
 ''' </summary>
 Public Class Ucrankitem
     Public Property mem_id As String = ""
@@ -11,7 +11,7 @@ Public Class Ucrankitem
         Dim nick As String = Col(dr, "nick")
         tbname.Text = Col(dr, "name") & If(nick <> "", "(" & nick & ")", "")
         tbdaypoint.Text = Col(dr, "daypoint")
-        tbmonthpoint.Text = Col(dr, "monthpoint")
+        tbmonthpoint.Text = Col(dr, "point")
         If isMe Then
             Background = Brushes.LightYellow
             tbname.FontWeight = FontWeights.Bold

@@ -44,6 +44,7 @@ Public Class Winkkambbak
         NowDt.Stop()
         NowDt.Start()
         If ndatable IsNot Nothing AndAlso ndatable.Rows.Count > 0 Then
+            If nowidx >= ndatable.Rows.Count Then nowidx = 0
             nowdtr = ndatable.Rows(nowidx)
             tbque.Text = DbNT(nowdtr("Que"), "")
             tbkor.Text = ""
