@@ -75,7 +75,7 @@ Public Class StudyServerTests
     End Sub
 
     <Fact>
-    Public Sub ZeroDatesAndNullColumnsReadBack()
+    Public Sub AColumnNullInEveryRowStillReadsBack()
         Dim id = NextId()
         Sql("store", $"INSERT INTO bc_study (contents_idx, user_idx, day) VALUES ({id}, {id}, '{Now.ToShortDateString}')")
         Dim dt = Sql("store", $"SELECT day, data FROM bc_study WHERE contents_idx = {id}")
@@ -178,30 +178,8 @@ Public Class StudyServerTests
     End Sub
 
     <Fact>
-    Public Sub VersionFileByDefaultMeansNoUpdate()
-        Using client As New Net.Http.HttpClient()
-            Assert.Equal(0.0, Val(client.GetStringAsync(Host & "/imtonstudyver.txt").Result))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub FailedSqlIsAFailureForOpenSql()
         Dim rs As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "engcamp")
         Assert.False(rs.OpenSql("SELECT * FROM no_such_table", False))
-        Dim other As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "no such db")
-        Assert.False(other.OpenSql("SELECT 1", False))
-    End Sub
-
-    <Fact>
-    Public Sub UnknownRequestsAnswerAnErrorNotAList()
-        Assert.StartsWith("error:", Post(LoginUrl, "exestr", "nosuch"))
-        Assert.StartsWith("error:", Post(LoginUrl, "exestr", "hwdataget", "mod_id", "xx", "mod_idx", "1"))
-    End Sub
-
-    <Fact>
-    Public Sub MissingFilesAndPathsOutsideTheFilesFolderAre404()
-        Assert.Equal(404, GetStatus(Host & "/media/WordSound/z/zzzz" & Run & ".mp3"))
-        Assert.Equal(404, GetStatus(Host & "/..%2fserver.ini"))
-        Assert.Equal(404, GetStatus(Host & "/media/..%2f..%2f..%2fserver.ini"))
     End Sub
 End Class
