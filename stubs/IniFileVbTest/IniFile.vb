@@ -20,14 +20,16 @@ Public Class IniFile
     End Sub
 
     Public Function GetKeyValue(section As String, key As String) As String
-        Dim s = sections.Find(Function(x) String.Equals(x.Name, section, StringComparison.OrdinalIgnoreCase))
-        If s Is Nothing Then Return ""
-        Dim k = s.Keys.Find(Function(x) String.Equals(x.Name, key, StringComparison.OrdinalIgnoreCase))
+        Dim k = FindSection(section)?.FindKey(key)
         Return If(k Is Nothing, "", k.Value)
     End Function
 
+    Private Function FindSection(name As String) As IniSection
+        Return sections.Find(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+    End Function
+
     Public Function AddSection(name As String) As IniSection
-        Dim s = sections.Find(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+        Dim s = FindSection(name)
         If s Is Nothing Then
             s = New IniSection With {.Name = name}
             sections.Add(s)
@@ -50,8 +52,12 @@ Public Class IniFile
         Public Property Name As String
         Public ReadOnly Property Keys As New List(Of IniKey)
 
+        Friend Function FindKey(name As String) As IniKey
+            Return Keys.Find(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+        End Function
+
         Public Function AddKey(name As String) As IniKey
-            Dim k = Keys.Find(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+            Dim k = FindKey(name)
             If k Is Nothing Then
                 k = New IniKey With {.Name = name}
                 Keys.Add(k)
