@@ -62,7 +62,7 @@ Public Class ClsQdata
             ' For this book, half the limit is drawn from sharenum 0 and half from sharenum 1,
             ' across the whole book, with sharenum 0 rows listed first. A limit of 20 gives up to
             ' 10 of each.
-            Sql = String.Format("(Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 0  order by rand() limit {3}) Union (Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 1  order by rand() limit {3}) Order by sharenum", {Replace(BookName, "'", "''"), Qfrom, Qto, Tset.Mod_Tset.TQCntLimit / 2})
+            Sql = String.Format("(Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 0  order by rand() limit {3}) Union (Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 1  order by rand() limit {3}) Order by sharenum", {Replace(BookName, "'", "''"), Qfrom, Qto, Tset.Mod_Tset.TQCntLimit \ 2})
         End If
         If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") Then
 

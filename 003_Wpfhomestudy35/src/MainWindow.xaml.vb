@@ -141,6 +141,10 @@ Class MainWindow
             Rank_Show()
 
             StateNow = enumnowmode.해석보기
+        ElseIf StateNow = enumnowmode.문제풀이 AndAlso TotalQCnt > 0 Then
+            SaveComplete(TotHwDtr)
+            SaveResult()
+            jumsu_Reset()
         End If
         NowDt.Stop()
         nowidx = 0
@@ -1521,7 +1525,7 @@ Class MainWindow
     End Sub
 
     Private Sub btcdplayer_Click(sender As Object, e As RoutedEventArgs) Handles btcdplayer.Click
-        Process.Start("http://www.cdplayer.example/mp.aspx")
+        FC.RunShellExecute("http://www.cdplayer.example/mp.aspx")
 
 
     End Sub
@@ -1592,7 +1596,7 @@ Class MainWindow
     End Sub
 
     Private Sub btmyhome_Click(sender As Object, e As RoutedEventArgs) Handles btmyhome.Click
-        Process.Start(String.Format("http://{0}.homestudy.example/site/?page=record.ranking", PreSchoolId_Var))
+        FC.RunShellExecute(String.Format("http://{0}.homestudy.example/site/?page=record.ranking", PreSchoolId_Var))
 
     End Sub
 

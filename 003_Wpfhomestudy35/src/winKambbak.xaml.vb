@@ -134,7 +134,7 @@ Public Class Winkkambbak
         NowDt_kor.Stop()
         NowDt.Stop()
         Me.Hide()
-        pna.Dipose()
+        pna?.Dipose()
         pna = Nothing
     End Sub
 

@@ -10,7 +10,6 @@
 Module Program
     Private ReadOnly Ini As New IniFileVbTest.IniFile
     Private FilesRoot As String
-    Private Ip2 As String
     Private ReadOnly SafeName As New RegularExpressions.Regex("^[A-Za-z0-9_]+$")
 
     Sub Main(args As String())
@@ -18,7 +17,6 @@ Module Program
         Ini.Load(iniPath)
         FilesRoot = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(iniPath), Setting("Server", "files", "files")))
         Directory.CreateDirectory(FilesRoot)
-        Ip2 = Setting("Server", "ip2", "127.0.0.1")
         Dim listener As New HttpListener()
         listener.Prefixes.Add(Setting("Server", "prefix", "http://127.0.0.1:80/"))
         listener.Start()
@@ -210,7 +208,10 @@ Module Program
     Private Sub Login(ctx As HttpListenerContext, form As Dictionary(Of String, String))
         Select Case Field(form, "exestr")
             Case "getip2"
-                Send(ctx, 200, Ip2)
+                ' The academy's second server is its engcamp.academy row's server (ModTot reads the same column).
+                Dim rows = Fill("engcamp", "SELECT IFNULL(server, '') FROM academy WHERE idx = @a", "@a", Field(form, "academy_idx")).Tables(0).Rows
+                If rows.Count = 0 Then Throw New ArgumentException("unknown academy_idx")
+                Send(ctx, 200, CStr(rows(0)(0)))
             Case "hwlistshow"
                 ' The assignment with the student's latest progress row (what MainWindow.SaveComplete writes).
                 Dim sql = "SELECT h.idx, h.topic, h.mod_id, h.mod_idx, h.type, h.`begin`, h.`end`, h.deadline, h.data1, " &

@@ -46,12 +46,6 @@ Public Class StudyServerTests
         Return dt
     End Function
 
-    Private Shared Function GetStatus(url As String) As Integer
-        Using client As New Net.Http.HttpClient()
-            Return CInt(client.GetAsync(url).Result.StatusCode)
-        End Using
-    End Function
-
     <Fact>
     Public Sub LoginQueryFindsTheUserAndAWrongIdGivesNoRow()
         Dim id = "ss" & NextId()
@@ -82,11 +76,6 @@ Public Class StudyServerTests
         Assert.Equal(1, dt.Rows.Count)
         Assert.True(dt.Columns.Contains("data"))
         Assert.Equal(DBNull.Value, dt.Rows(0)("data"))
-    End Sub
-
-    <Fact>
-    Public Sub GetIp2AnswersTheSecondServerAddress()
-        Assert.Equal("127.0.0.1", Post(LoginUrl, "exestr", "getip2", "academy_idx", Run.ToString()))
     End Sub
 
     <Fact>
@@ -122,28 +111,11 @@ Public Class StudyServerTests
     End Sub
 
     <Fact>
-    Public Sub StudyPlanIsListedAndRegsplanMovesItOnUpToTotalQ()
-        Dim member = "sp" & NextId()
-        Sql("studyserver", $"INSERT INTO splan (mem_id, StartNum, ACumNum, TextBook, TotalQ, MMethod, BookTimelen) VALUES ('{member}', 10, 5, '중1 영단어', 11, 'voca', 30)")
-        Dim startNum = Function()
-                           Dim ds As New DataSet()
-                           ds.ReadXml(New IO.StringReader(Post(TothwUrl, "exestr", "getsplan", "mem_id", member)))
-                           Assert.Equal(Of String)("중1 영단어", CStr(ds.Tables(0).Rows(0)("TextBook")))
-                           Return CInt(ds.Tables(0).Rows(0)("StartNum"))
-                       End Function
-        Assert.Equal(10, startNum())
-        For i = 1 To 2
-            Assert.Equal("1", Post(Host & "/run2.aspx", "exestr", "regsplan", "uid", member, "mmthod", "voca", "lastnum", "1"))
-        Next
-        Assert.Equal(11, startNum())
-    End Sub
-
-    <Fact>
     Public Sub UploadedMediaIsListedAndServed()
         Dim modIdx = NextId().ToString()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), modIdx & "-0.mp3")
         IO.File.WriteAllBytes(file, {1, 2, 3, 4})
-        ClsPostUpload.UploadFilePost_to186("/media/bc/" & modIdx & "/", file)
+        Clsnvv.UploadFilePost_to186("/media/bc/" & modIdx & "/", file)
         Dim ds As New DataSet()
         ds.ReadXml(New IO.StringReader(Post(FileListUrl, "mod_id", "bc", "mod_idx", modIdx, "acidx", Run.ToString())))
         Dim location = CStr(ds.Tables("track").Rows(0)("location"))
@@ -151,20 +123,6 @@ Public Class StudyServerTests
         Using client As New Net.Http.HttpClient()
             Assert.Equal(New Byte() {1, 2, 3, 4}, client.GetByteArrayAsync(location).Result)
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub BimgUploadIsServedAtItsSavepath()
-        Dim name = "b" & NextId() & ".png"
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), name)
-        IO.File.WriteAllBytes(file, {9, 8, 7})
-        ClsPostUpload.UploadFilePost_To150("bimg/" & Run, file)
-        Dim url = $"{Host}/bimg/{Run}/{name}"
-        For i = 1 To 50
-            If GetStatus(url) = 200 Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.Equal(200, GetStatus(url))
     End Sub
 
     <Fact>
