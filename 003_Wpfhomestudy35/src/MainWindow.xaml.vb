@@ -142,6 +142,7 @@ Class MainWindow
 
             StateNow = enumnowmode.해석보기
         ElseIf StateNow = enumnowmode.문제풀이 AndAlso TotalQCnt > 0 Then
+            StateRefresh()
             SaveComplete(TotHwDtr)
             SaveResult()
             jumsu_Reset()
