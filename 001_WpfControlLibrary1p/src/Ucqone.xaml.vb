@@ -3,7 +3,7 @@
 ''' and raises RaiseEv.
 ''' </summary>
 Public Class Ucqone
-    Public Shared OxValueProperty As Integer
+    Public OxValueProperty As Integer
     Public Property OxValue As Decimal
         Get
             Return OxValueProperty
@@ -40,7 +40,6 @@ Public Class Ucqone
         If Qnum <> "##" Then tbqnum.Text = Qnum
         If qstr <> "##" Then tbq.Text = qstr
         If astr <> "##" Then tbabling.tbBling.Text = astr
-        tbabling.tbBling.Text = "_"
     End Sub
     Private Sub StuInput_Set(Optional StuInput As String = "")
         var_StuInput = StuInput

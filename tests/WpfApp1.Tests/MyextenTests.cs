@@ -41,6 +41,13 @@ namespace WpfApp1.Tests
         {
             Assert.Equal("abc", "abc".Mid(3));
             Assert.Equal("abc", "abc".Mid(5, 5));
+            Assert.Equal("abc", "abc".Mid(5, 1));
+        }
+
+        [Fact]
+        public void Mid_clamps_a_length_reaching_past_the_end()
+        {
+            Assert.Equal("ef", "abcdef".Mid(4, 5));
         }
 
         // ---- Dn* conversions ----
@@ -55,6 +62,16 @@ namespace WpfApp1.Tests
             Assert.Equal(0, dbNull.Dnint());
             Assert.False(dbNull.Dnbool());
             Assert.Equal("", dbNull.Addsq());
+        }
+
+        [Fact]
+        public void Null_gives_the_empty_number_or_false()
+        {
+            object none = null;
+            Assert.Equal(0f, none.Dnfloat());
+            Assert.Equal(0d, none.Dnval());
+            Assert.Equal(0, none.Dnint());
+            Assert.False(none.Dnbool());
         }
 
         [Fact]

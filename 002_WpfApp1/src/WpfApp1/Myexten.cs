@@ -25,8 +25,8 @@ namespace WpfApp1
         public static string Mid(this string Text, int Startint, int Endint)
         {
 
-            if (Startint < Text.Length || Endint < Text.Length)
-                return Text.Substring(Startint, Endint);
+            if (Startint < Text.Length)
+                return Text.Substring(Startint, Math.Min(Endint, Text.Length - Startint));
             else
                 return Text;
         }
@@ -105,7 +105,7 @@ namespace WpfApp1
 
         public static float Dnfloat(this Object sdtr)
         {
-            if (sdtr.Equals(DBNull.Value)) return 0;
+            if (sdtr == null || sdtr.Equals(DBNull.Value)) return 0;
             if(sdtr.GetType()==typeof(string))
             {
                 float fl=0;
@@ -118,7 +118,7 @@ namespace WpfApp1
 
         public static double Dnval(this Object sdtr)
         {
-            if (sdtr.Equals(DBNull.Value)) return 0;
+            if (sdtr == null || sdtr.Equals(DBNull.Value)) return 0;
             if (sdtr.GetType() == typeof(string))
             {
                 double dl = 0;
@@ -131,7 +131,7 @@ namespace WpfApp1
 
         public static int Dnint(this Object sdtr)
         {
-            if (sdtr.Equals(DBNull.Value)) return 0;
+            if (sdtr == null || sdtr.Equals(DBNull.Value)) return 0;
             if (sdtr.GetType() == typeof(string))
             {
                 int dl = 0;
@@ -144,7 +144,7 @@ namespace WpfApp1
 
         public static bool Dnbool(this Object sdtr)
         {
-            if (sdtr.Equals(DBNull.Value)) return false;
+            if (sdtr == null || sdtr.Equals(DBNull.Value)) return false;
             return Convert.ToBoolean(sdtr==null?false:sdtr);
         }
 
