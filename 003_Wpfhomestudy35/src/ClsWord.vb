@@ -127,7 +127,7 @@ Class ClsWord
         Dim s As Integer
         Dim t As String
         r = InStr(1, txt, FirstWord)
-        s = InStr(r + 1, txt, LastWord)
+        If r > 0 Then s = InStr(r + Len(FirstWord), txt, LastWord)
         If LastWord = "" And r > 0 Then
             t = Mid(txt, r + Len(FirstWord))
             GulFindOut = t
@@ -192,6 +192,7 @@ Class ClsWord
         Dim i
         Dim lc As String
         Dim willHide As Boolean
+        Dim inEntity As Boolean
         Dim canWrite As Boolean
         If txt = "" Then
             StripTag = ""
@@ -203,6 +204,7 @@ Class ClsWord
         lc = Replace(lc, "&nbsp;", " ")
         StripTag = ""
         canWrite = True
+        willHide = True
         For i = 1 To Len(lc)
             If Mid(lc, i, 1) = "<" Then
                 willHide = True
@@ -225,11 +227,13 @@ Class ClsWord
                 End If
 
                 willHide = False
+                inEntity = False
             End If
 
             If Mid(lc, i, 1) = "&" Then
-                If InStr(Mid(lc, i, 20), ";") > 0 Then
+                If willHide And InStr(Mid(lc, i, 20), ";") > 0 Then
                     willHide = False
+                    inEntity = True
                 End If
             End If
 
@@ -237,8 +241,9 @@ Class ClsWord
                 StripTag = StripTag + Mid(lc, i, 1)
             End If
 
-            If willHide And Mid(lc, i, 1) = ";" Then
+            If inEntity And Mid(lc, i, 1) = ";" Then
                 willHide = True
+                inEntity = False
             End If
             If Mid(lc, i, 1) = ">" Then
                 willHide = True
@@ -256,6 +261,7 @@ Class ClsWord
         Dim i
         Dim lc As String
         Dim willHide As Boolean
+        Dim inEntity As Boolean
 
         lc = txt
         lc = Replace(lc, "<br>", vbCrLf)
@@ -266,11 +272,13 @@ Class ClsWord
         For i = 1 To Len(lc)
             If Mid(lc, i, 1) = "<" Then
                 willHide = False
+                inEntity = False
             End If
 
             If Mid(lc, i, 1) = "&" Then
-                If InStr(Mid(lc, i, 20), ";") > 0 Then
+                If willHide And InStr(Mid(lc, i, 20), ";") > 0 Then
                     willHide = False
+                    inEntity = True
                 End If
             End If
 
@@ -278,8 +286,9 @@ Class ClsWord
                 StripOldTag = StripOldTag + Mid(lc, i, 1)
             End If
 
-            If willHide And Mid(lc, i, 1) = ";" Then
+            If inEntity And Mid(lc, i, 1) = ";" Then
                 willHide = True
+                inEntity = False
             End If
             If Mid(lc, i, 1) = ">" Then
                 willHide = True
@@ -426,7 +435,7 @@ Class ClsWord
     ''' </summary>
     Public Function ReadLrcFile(ByRef strFileName As String) As String
         'lrc자막을 읽어온다
-        If Not CreateObject("Scripting.FileSystemObject").FileExists(Left(strFileName, Len(strFileName) - 4) & ".lrc ") Or strFileName = "" Then
+        If Len(strFileName) < 4 OrElse Not CreateObject("Scripting.FileSystemObject").FileExists(Left(strFileName, Len(strFileName) - 4) & ".lrc ") Then
             ReadLrcFile = ""
             Exit Function
         End If
@@ -844,6 +853,7 @@ Class ClsWord
         TimeToMinDB = 0
         If txt = "" Then Exit Function
         If InStr(txt, "오후") <> 0 Then addMinute = 720
+        If txt Like "*오[전후] 12:*" Then addMinute = addMinute - 720
 
         txt = Replace(txt, "오전", "")
         txt = Replace(txt, "오후", "")
@@ -925,7 +935,7 @@ Class ClsWord
         sortedArr = Split(txt, " ")
         WordLineSort = ""
         For i = 0 To UBound(sortedArr)
-            If Len(Counter) < MAXchar Or InStr(sortedArr(i), vbCrLf) <= 0 Then
+            If Len(Counter) < MAXchar And InStr(sortedArr(i), vbCrLf) <= 0 Then
                 Counter = Counter & sortedArr(i)
                 WordLineSort = WordLineSort & " " & sortedArr(i)
             Else
@@ -985,13 +995,13 @@ Class ClsWord
         End If
         scrollLines(i) = Ret(txt, MAX_SIZE)
         wordcutsort = scrollLines(i)
-        txtLen = hlen(txt) - hlen(scrollLines(i))
+        txtLen = Len(txt) - Len(scrollLines(i))
         While 0 < txtLen
             i = i + 1
             ReDim Preserve scrollLines(i)
             scrollLines(i) = Ret(Right(txt, txtLen), MAX_SIZE)
             wordcutsort = wordcutsort & vbNewLine & scrollLines(i)
-            txtLen = txtLen - hlen(scrollLines(i))
+            txtLen = txtLen - Len(scrollLines(i))
         End While
     End Function
 
@@ -1085,8 +1095,8 @@ Class ClsWord
     ''' <summary>
     ''' Greedy wrap by byte width. A word goes to a new line when the current line, a space and the
     ''' word together would pass lLen bytes. A word wider than lLen is never split and ends up alone
-    ''' on its line. If a word holds a line break, the part before it closes the line and the part
-    ''' after it starts the next one.
+    ''' on its line. If a word holds line breaks, the part up to the last one closes the line and the
+    ''' part after it starts the next one.
     ''' </summary>
     Public Function MakeAutoWrap(ByVal lLen As Integer, ByVal txt As String, Optional ByRef linetrim_opt As Boolean = False) As String
         'lLen 만큼 길이로 문자열 자르기
@@ -1108,8 +1118,8 @@ Class ClsWord
                 MakeAutoWrap = MakeAutoWrap & tmp & vbCrLf
                 tmp = tmparr(i)
             ElseIf InStr(tmparr(i), vbCrLf) > 0 Then
-                MakeAutoWrap = MakeAutoWrap & tmp & Split(tmparr(i), vbCrLf)(0) & vbCrLf
-                tmp = Split(tmparr(i), vbCrLf)(1)
+                MakeAutoWrap = MakeAutoWrap & tmp & " " & Left(tmparr(i), InStrRev(tmparr(i), vbCrLf) + 1)
+                tmp = Mid(tmparr(i), InStrRev(tmparr(i), vbCrLf) + 2)
             Else
                 tmp = tmp & " " & tmparr(i)
             End If
@@ -1122,7 +1132,7 @@ Class ClsWord
         Dim tmpstr As String = ""
         For i As Integer = 1 To Len(inputStr)
             For p As Integer = 0 To 9
-                If p = CInt(Mid(inputStr, i, 1)) Then
+                If CStr(p) = Mid(inputStr, i, 1) Then
                     tmpstr = tmpstr & Mid(inputStr, i, 1)
                 End If
             Next

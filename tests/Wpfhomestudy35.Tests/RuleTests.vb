@@ -238,6 +238,57 @@ Public Class ClsWordRuleTests
         cw.StripOnlyChar(txt2, " ")
         Assert.Equal("a b c", txt2)
     End Sub
+
+    <Fact>
+    Public Sub GulFindOut_LastWordInsideFirstWord_SearchesAfterFirstWord()
+        Assert.Equal("b", cw.GulFindOut("[a]b]", "[a]", "]"))
+    End Sub
+
+    <Fact>
+    Public Sub StripTag_KeepsPlainTextAndTextAfterAnEntity()
+        Assert.Equal("plain text", cw.StripTag("plain text"))
+        Assert.Equal("Tom  Jerry ran", cw.StripTag("<b>Tom &amp; Jerry</b> ran"))
+    End Sub
+
+    <Fact>
+    Public Sub StripOldTag_KeepsTextAfterAnEntity()
+        Assert.Equal("Tom  Jerry ran", cw.StripOldTag("<b>Tom &amp; Jerry</b> ran"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadLrcFile_EmptyOrShortName_GivesEmpty()
+        Assert.Equal("", cw.ReadLrcFile(""))
+        Assert.Equal("", cw.ReadLrcFile("a"))
+    End Sub
+
+    <Fact>
+    Public Sub TimeToMinDB_TwelveOClockHour()
+        Assert.Equal(750, cw.TimeToMinDB("오후 12:30:00"))
+        Assert.Equal(30, cw.TimeToMinDB("오전 12:30:00"))
+        Assert.Equal(920, cw.TimeToMinDB("오후 3:20:00"))
+    End Sub
+
+    <Fact>
+    Public Sub WordLineSort_BreaksAtTheWidth()
+        Assert.Equal(" aaa bbb" & vbCrLf & "ccc ddd", cw.WordLineSort("aaa bbb ccc ddd", 6))
+    End Sub
+
+    <Fact>
+    Public Sub wordcutsort_HangulPiecesDoNotRepeat()
+        Dim s As String = "가나다라마바사아자차카타파하"
+        Assert.Equal(s, Replace(cw.wordcutsort(s, 16), vbNewLine, ""))
+    End Sub
+
+    <Fact>
+    Public Sub MakeAutoWrap_KeepsEveryLineOfAToken()
+        Dim txt As String = "one two" & vbCrLf & "three" & vbCrLf & "four five"
+        Assert.Equal(" one two" & vbCrLf & "three" & vbCrLf & "four five", cw.MakeAutoWrap(40, txt))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyNunmber_SkipsNonDigits()
+        Assert.Equal("12", cw.OnlyNunmber("a1 2b"))
+    End Sub
 End Class
 
 Public Class ClsSqlMakerRuleTests
