@@ -270,7 +270,7 @@ Friend Class FileClass
         If OldFullName = "" Or ReName_Renamed = "" Then Exit Sub
 
 
-        If FileReal(ReName_Renamed) = True Then Exit Sub
+        If FileReal(CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed) = True Then Exit Sub
 
         ' Either a folder or a file may be renamed; if neither exists, nothing happens.
         If PathExists(OldFullName) = False And FileReal(OldFullName) = False Then Exit Sub
@@ -308,7 +308,7 @@ Friend Class FileClass
         Dim ChageFirst As String
 
         ' Removes an album tag from "1집" to "20집" wherever it occurs.
-        For j = 1 To 20 ' 1~20 지자ㅣ
+        For j = 20 To 1 Step -1 ' 1~20 지자ㅣ
             If InStr(txt, j & "집") Then
                 txt = Replace(txt, j & "집", "")
                 SilDatestr = j & "집"
@@ -357,7 +357,7 @@ Friend Class FileClass
         '=============================================================================================
         '1-0001-(秋思).mp3 같은 문자가 연속되어있으면...한개로 줄여준다..
         If Mid(ReStr, 1, 1) = Mid(ReStr, 2, 1) And Mid(ReStr, 2, 1) = Mid(ReStr, 3, 1) And Mid(ReStr, 3, 1) = Mid(ReStr, 4, 1) Then
-            ReStr = Replace(ReStr, Mid(ReStr, 1, 1), "")
+            ReStr = Mid(ReStr, 1, 1) & ReStr.TrimStart(CChar(Mid(ReStr, 1, 1)))
         End If
         '=============================================================================================
 
@@ -619,7 +619,7 @@ NoFile:
         m_Vstring = "Open"
         m_Nstring = sFile
 
-        RC = ShellExecute(hWnd, m_Vstring, m_Nstring, 0, 0, 1)
+        RC = ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, 1)
 
     End Sub
 
@@ -822,7 +822,7 @@ NoDelete:
         Dim intFile As Short
         Dim lngLine As Integer
         intFile = FreeFile()
-        FileOpen(intFile, My.Application.Info.DirectoryPath & "\cap.lst", OpenMode.Input, OpenAccess.Default, OpenShare.Default)
+        FileOpen(intFile, FileName, OpenMode.Input, OpenAccess.Default, OpenShare.Default)
         ' 전체 줄을 다 읽으면 EOF 함수는 True가 됨
         While Not EOF(intFile)
             LineInput(intFile)
@@ -871,8 +871,10 @@ NoDelete:
 
         '--- # Allows repainting and resizing while processing
         DoEvent()
+        Exit Sub
 
 NoCopy:
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     ''' <summary>
@@ -945,7 +947,8 @@ NoMakeDir:
             objTS.Write(txt)
             objTS.Close()
         Catch ex As Exception
-
+            MsgBox("Text Save error")
+            If objTS IsNot Nothing Then objTS.Close()
         End Try
 
     End Sub

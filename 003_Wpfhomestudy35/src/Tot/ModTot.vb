@@ -69,7 +69,7 @@ Module ModTot
         End If
         Return jsonlengthstring
     End Function
-    Function MyTintToDate(inputtimestr As Single) As Date
+    Function MyTintToDate(inputtimestr As Double) As Date
         MyTintToDate = CDate("1970-01-01 09:00:00")
         MyTintToDate = MyTintToDate.AddTicks(inputtimestr * 10000000)
     End Function
@@ -78,7 +78,7 @@ Module ModTot
         MyTintToSectime = CW.sectime(inputtimestr * 1000)
     End Function
 
-    Function MyDateToTint(inputtime As Date) As Single
+    Function MyDateToTint(inputtime As Date) As Double
         Dim tempdate As Date
         tempdate = CDate("1970-01-01 09:00:00")
         MyDateToTint = CStr(inputtime.Ticks - tempdate.Ticks)
@@ -145,6 +145,7 @@ Module ModTot
     End Sub
     Function ContentTopic(Contents_idx As Double, modname As String) As String
         ContentTopic = ""
+        now_trridx = 0
         If DT_VC_contents.Columns.Count <= 0 Then Content_Data_init()
 
         Dim dtrs() As DataRow
