@@ -66,6 +66,7 @@ Public Class ClsNaudioPlayer
 
             If Aureader IsNot Nothing Then
                 Aureader.Dispose()
+                Aureader = Nothing
             End If
             Try
                 Aureader = New AudioFileReader(mp3Path)

@@ -13,7 +13,7 @@ Public Class ClsQchange
                 Randomlist.Add(ro("Que"), ro("Que"))
             End If
         Next
-        If Randomlist.Count < 3 Then
+        If Randomlist.Count < 4 Then
 
             If Randomlist.ContainsKey("jungle") = False Then
                 Randomlist.Add("jungle", "jungle")

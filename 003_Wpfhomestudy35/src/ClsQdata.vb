@@ -44,7 +44,7 @@ Public Class ClsQdata
 
         ' The table is replaced first, so if the query fails the caller gets an empty table
         ' without the extra columns.
-        TargetDT = New DataTable
+        TargetDT = New DataTable("Table")
         Dim [MyClass] As New ClsMysql
         [MyClass].Connection_103("qdb")
 
@@ -239,7 +239,7 @@ Public Class ClsQdata
         ' the other images are still fetched.
         If UBound(mArray) > 0 Then
             Dim wClient As New System.Net.WebClient : Dim HomeAddress As String = "http://" & WinServerIP & "/"
-            For I As Integer = 0 To UBound(mArray)
+            For I As Integer = 1 To UBound(mArray)
                 Dim T = CW.GulFindOut(mArray(I), "=", ">")
                 If T <> "" AndAlso Not IsInsideFolder(My.Application.Info.DirectoryPath & "\data\" & BookPath & "\", My.Application.Info.DirectoryPath & "\data\" & BookPath & "\" & T) Then
                     Get_media = False

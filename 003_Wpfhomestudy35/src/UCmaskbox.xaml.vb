@@ -35,6 +35,8 @@ Public Class UCmaskbox
             Select Case e.Key
                 Case Input.Key.Back, Input.Key.Left
                     RaiseEvent EvBackText(inline_idx, e.Key)
+                Case Else
+                    If lastOk = True Then RaiseEvent EvFullText(inline_idx)
             End Select
         Else
             ' Right or Space only raises EvFullText when the box holds as many characters as the

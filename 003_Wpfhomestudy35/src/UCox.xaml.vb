@@ -3,9 +3,9 @@ Imports System.Windows.Controls
 Public Class ucox
 
     ''' <summary>
-    ''' Shared, so every ucox reads back the last Value set on any instance.
+    ''' Each ucox keeps its own Value.
     ''' </summary>
-    Public Shared ValueProperty As Integer
+    Public ValueProperty As Integer
     '// CLR属性包装
     Public Property Value As Decimal
         Get

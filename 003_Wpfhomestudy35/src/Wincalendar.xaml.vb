@@ -35,9 +35,9 @@ Class Wincalendar
         If i >= 0 Then
             For u = 0 To i
                 Dim app2 As New Appointment With {
-                    .AppointmentID = u,
-                    .StartTime = sdate,
-                    .EndTime = sdate,
+                    .AppointmentID = _myAppointmentsList.Count,
+                    .StartTime = sdate.AddDays(u),
+                    .EndTime = sdate.AddDays(u),
                     .Subject = "xz"
                 }
                 _myAppointmentsList.Add(app2)

@@ -14,6 +14,7 @@ Public Class ucimgtextcard
             fn = Replace(fn, vbLf, "")
             ' Images are grouped in a folder named after the word's first character.
             Dim fullimg = My.Application.Info.DirectoryPath & "\Data\WordImg\" & Mid(fn, 1, 1) & "\" & fn & ".png"
+            img.Source = Nothing
             If FC.FileReal(fullimg) Then
                 Dim bmp = New BitmapImage(New System.Uri(fullimg))
                 ' A frozen bitmap cannot change and can be read from other threads.

@@ -42,8 +42,8 @@ Public Class Winkkambbak
         ndatable = QdbAll_original.Copy
         ' Stopping before starting makes the question delay count again from zero.
         NowDt.Stop()
-        NowDt.Start()
         If ndatable IsNot Nothing AndAlso ndatable.Rows.Count > 0 Then
+            NowDt.Start()
             If nowidx >= ndatable.Rows.Count Then nowidx = 0
             nowdtr = ndatable.Rows(nowidx)
             tbque.Text = DbNT(nowdtr("Que"), "")
@@ -167,7 +167,7 @@ Public Class Winkkambbak
             btplaypause.Content = "PAUSE"
             ' Resuming always restarts at the question delay, even if the pause came during the
             ' answer delay.
-            NowDt.Start()
+            If ndatable IsNot Nothing AndAlso ndatable.Rows.Count > 0 Then NowDt.Start()
         End If
     End Sub
 
