@@ -77,7 +77,7 @@ Class MainWindow
         cwp.addParam("exestr", "tot1wcy", False)
         cwp.addParam("sqstr", "select * from user  where power = 'student' and academy_idx= '" + academyidx_Tot + "' order by point desc, lemon desc limit 15;", True)
         Dim dt As DataTable = cwp.GetDt()
-        If dt.Rows.Count > 0 Then
+        If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
             Dim n As Integer = 0
             For Each dr As DataRow In dt.Rows
                 Dim nowitem As New Ucrankitem((n + 1).ToString + " 위", dr, False)
@@ -603,6 +603,7 @@ Class MainWindow
             End If
 
         End If
+        If myrankitem Is Nothing Then Exit Sub
         myrankitem.tbdaypoint.Text = todaypoint
         myrankitem.tbmonthpoint.Text = mypoint
 
@@ -778,7 +779,7 @@ Class MainWindow
             For i = DtQ.Rows.Count - 1 To 0 Step -1
                 Dim nd As DataRow = QdbAll.Rows(i)
                 Dim tans As String = DbNT(nd("Sans"), "")
-                If InStr(DbNT(nd("Ans"), ""), tans) > 0 And tans <> "" Then
+                If CW.RemoveSpecialCharacters(DbNT(nd("Ans"), "")).ToLower = CW.RemoveSpecialCharacters(tans).ToLower And tans <> "" Then
                     OCnt += 1
                     TotalQpoint += 2
                     If RemoveOk = True Then
@@ -1584,9 +1585,9 @@ Class MainWindow
     End Sub
     Private Sub tbName_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles tbName.MouseUp
 
-        Dim ns1 As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName)
-        If ns1 <> stuNicName Then
-            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", ns1.Replace("'", "").Replace("\", ""), var_RealUsername)
+        Dim ns1 As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName).Replace("'", "").Replace("\", "")
+        If ns1 <> "" And ns1 <> stuNicName Then
+            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", ns1, var_RealUsername)
             Dim rs As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "engcamp")
             If rs.OpenSql(sq, False) = True Then
                 stuNicName = ns1

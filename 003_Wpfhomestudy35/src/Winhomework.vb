@@ -118,7 +118,7 @@ Partial Public Class Winhomework
                     Dim endday As New DateTime(ct.MyTintToDate(DbVal(rw("end"))).Year, ct.MyTintToDate(DbVal(rw("end"))).Month, ct.MyTintToDate(DbVal(rw("end"))).Day)
                     Dim remainday As Double = endday.Subtract(Now.Date).Days
 
-                    Dim y As Date = ct.MyTintToDate(DbVal(rw("begin")))
+                    Dim y As Date = ct.MyTintToDate(DbVal(rw("begin"))).Date
                     Dim n As Date = ct.MyTintToDate(DbVal(rw("end")))
                     uchw.tbstart.Text = y.ToString("yy-MM-dd") & "(" & GetDayOfWeek(y.DayOfWeek) & ") ~"
                     uchw.tbend.Text = n.ToString("MM-dd") & "(" & GetDayOfWeek(n.DayOfWeek) & ") 까지"
@@ -173,10 +173,14 @@ Partial Public Class Winhomework
 
                     End If
                     If DbNT(rw("data1"), "") <> "" Then
-                        Dim strjodata As String = hwStrip(DbNT(rw("data1"), ""))
-                        If strjodata <> "" Then
-                            jo = JObject.Parse(strjodata)
-                        End If
+                        Try
+                            Dim strjodata As String = hwStrip(DbNT(rw("data1"), ""))
+                            If strjodata <> "" Then
+                                jo = JObject.Parse(strjodata)
+                            End If
+                        Catch ex As Exception
+
+                        End Try
                     End If
 
                 Next
@@ -298,6 +302,7 @@ Partial Public Class Winhomework
             Dim req As System.Net.WebRequest = System.Net.WebRequest.Create(url)
             req.Timeout = 3000
             Dim resp As System.Net.WebResponse = req.GetResponse()
+            resp.Close()
         Catch ex As Exception
             strret = ""
             Return strret
@@ -1643,7 +1648,7 @@ Partial Public Class Winhomework
                         Dim remainday As Double = endday.Subtract(Now.Date).Days
 
 
-                        Dim y As Date = ct.MyTintToDate(DbVal(rw("begin")))
+                        Dim y As Date = ct.MyTintToDate(DbVal(rw("begin"))).Date
                         Dim n As Date = ct.MyTintToDate(DbVal(rw("end")))
                         uchw.tbstart.Text = y.ToString("yy-MM-dd") & "(" & GetDayOfWeek(y.DayOfWeek) & ") ~"
                         uchw.tbend.Text = n.ToString("MM-dd") & "(" & GetDayOfWeek(n.DayOfWeek) & ") 까지"

@@ -99,6 +99,7 @@ Public Class Win_StudySelect
             End If
             cm.CloseRecordSet()
         End If
+        If DtPer Is Nothing Then Return Nothing
         ' Quotes are doubled for DataTable filter syntax, not SQL.
         drs = DtPer.Select($"제목 ='{Replace(BookName, "'", "''")}'")
         If UBound(drs) >= 0 Then
