@@ -160,7 +160,7 @@ Class MainWindow
             Dim wc As New System.Net.WebClient
             Dim hd As String = "http://" & WinServerIP & "/"
             Dim imagefullname As String
-            For i = 0 To UBound(Arr)
+            For i = 1 To UBound(Arr)
                 imagefullname = CW.GulFindOut(Arr(i), "=", ">")
                 If imagefullname <> "" Then
 
