@@ -91,7 +91,7 @@ Public Class RecordSet
     End Sub
 
     Sub Dispose()
-        Finalize()
+        CloseRecordSet()
     End Sub
 
     Function ConnectionMjb(Optional Dbname As String = "jwmjb") As Boolean
@@ -330,7 +330,7 @@ Public Class RecordSet
             dadapter.UpdateCommand = cmdbld.GetUpdateCommand
             dadapter.DeleteCommand = cmdbld.GetDeleteCommand
             dadapter.InsertCommand = cmdbld.GetInsertCommand
-            dadapter.Update(Me.dset)
+            dadapter.Update(Me.dset.Tables(0))
             Return True
         Catch  e As Exception
             Update = False
@@ -370,7 +370,7 @@ Public Class RecordSet
             Do Until found Or index >= dset.Tables(0).Rows.Count
                 ' Criteria of Nothing searches for DBNull cells. Any other criteria skips DBNull
                 ' cells, so the late-bound = comparison never sees DBNull.
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     If IsDBNull(dset.Tables(0).Rows(index).Item(columnName)) Then
                         found = True
                     Else
@@ -413,7 +413,7 @@ Public Class RecordSet
             found = False
             index = dset.Tables(0).Rows.Count - 1
             Do Until found Or index <= -1
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     If IsDBNull(dset.Tables(0).Rows(index).Item(columnName)) Then
                         found = True
                     Else
@@ -459,7 +459,7 @@ Public Class RecordSet
             index -= 1
             found = False
             Do Until found Or index <= -1
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     If IsDBNull(dset.Tables(0).Rows(index).Item(columnName)) Then
                         found = True
                     Else
@@ -491,7 +491,7 @@ Public Class RecordSet
             index += 1
             found = False
             Do Until found Or index >= dset.Tables(0).Rows.Count
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     If IsDBNull(dset.Tables(0).Rows(index).Item(columnName)) Then
                         found = True
                     Else
@@ -724,19 +724,18 @@ Public Class RecordSet
         For i00 As Integer = 0 To dtr.Table.Columns.Count - 1
             ' Columns named id or idx, in any case, are never put in the SET list.
             If LCase(dtr.Table.Columns(i00).ColumnName) <> "id" And LCase(dtr.Table.Columns(i00).ColumnName) <> "idx" Then
+                If updatestr <> "" Then
+                    updatestr = updatestr & ", "
+                End If
                 If dtr.Item(i00).GetType = StrType Then
                     updatestr = updatestr & String.Format("{0} = '{1}'", dtr.Table.Columns(i00).ColumnName, MySqlHelper.EscapeString(CStr(DbNT(dtr.Item(dtr.Table.Columns(i00).ColumnName), ""))))
                 Else
-                    ' Dates are written from the current culture's short date plus short time, so
-                    ' seconds are dropped. For example, 14:05:30 is written as 14:05.
+                    ' Dates are written as the current culture's short date plus HH:mm:ss.
                     If (dtr.Item(i00).GetType = GetType(Date)) Then
-                        updatestr = updatestr & String.Format("{0} = CAST('{1}' AS datetime)", dtr.Table.Columns(i00).ColumnName, CDate(dtr.Item(dtr.Table.Columns(i00).ColumnName)).ToShortDateString & " " & FormatDateTime(CDate(dtr.Item(dtr.Table.Columns(i00).ColumnName)), DateFormat.ShortTime))
+                        updatestr = updatestr & String.Format("{0} = CAST('{1}' AS datetime)", dtr.Table.Columns(i00).ColumnName, CDate(dtr.Item(dtr.Table.Columns(i00).ColumnName)).ToShortDateString & " " & CDate(dtr.Item(dtr.Table.Columns(i00).ColumnName)).ToString("HH:mm:ss"))
                     Else
                         updatestr = updatestr & String.Format("{0} = {1}", dtr.Table.Columns(i00).ColumnName, DbVal(dtr.Item(dtr.Table.Columns(i00).ColumnName)))
                     End If
-                End If
-                If i00 < dtr.Table.Columns.Count - 1 Then
-                    updatestr = updatestr & ", "
                 End If
             End If
         Next
@@ -770,7 +769,7 @@ Public Class RecordSet
         If TypeOf NValue Is String Then
             UpSqlTotal &= String.Format("{0} = '{1}'", ColumnName, MySqlHelper.EscapeString(CStr(DbNT(NValue, ""))))
         ElseIf TypeOf NValue Is Date Then
-            UpSqlTotal &= String.Format("{0} = CAST('{1}' AS datetime)", ColumnName, CDate(NValue).ToShortDateString & " " & FormatDateTime(CDate(NValue), DateFormat.ShortTime))
+            UpSqlTotal &= String.Format("{0} = CAST('{1}' AS datetime)", ColumnName, CDate(NValue).ToShortDateString & " " & CDate(NValue).ToString("HH:mm:ss"))
         Else
             UpSqlTotal &= String.Format("{0} = {1}", ColumnName, DbVal(NValue))
         End If

@@ -40,9 +40,7 @@ Public Class ClsSqlMaker
 
         Else
             If NewValue IsNot Nothing Then
-                If NDtr.Item(ColumnName) Is DBNull.Value Then
-                    NDtr.Item(ColumnName) = NewValue
-                Else
+                If NDtr.Item(ColumnName) IsNot DBNull.Value Then
                     If NewValue Is NDtr.Item(ColumnName) Then Exit Sub
                 End If
             End If
@@ -184,7 +182,7 @@ Public Class ClsSqlMaker
                 If NValue.Columnvalue Is DBNull.Value Then
                     RStr = "NULL"
                 Else
-                    RStr = String.Format("CAST('{0}' AS datetime)", (CDate(NValue.Columnvalue).ToShortDateString & " " & FormatDateTime(CDate(NValue.Columnvalue), DateFormat.ShortTime)))
+                    RStr = String.Format("CAST('{0}' AS datetime)", (CDate(NValue.Columnvalue).ToShortDateString & " " & CDate(NValue.Columnvalue).ToString("HH:mm:ss")))
                     If CDate(NValue.Columnvalue).ToShortDateString = CDate("1900-01-01").ToShortDateString Then
                         RStr = String.Format("{0}", "now()")
                     End If
@@ -197,7 +195,7 @@ Public Class ClsSqlMaker
 
                     If NV.ToString = "0000-00-00 오전 12:00:00" Then
                         Dim Ndate As Date = Now()
-                        RStr = Ndate.ToString("u").Replace("Z", "")
+                        RStr = String.Format("'{0}'", Ndate.ToString("u").Replace("Z", ""))
                         Return RStr
                     End If
 

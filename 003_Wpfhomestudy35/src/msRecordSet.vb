@@ -68,7 +68,7 @@ Public Class msRecordSet
         End Try
     End Sub
     Public Sub Dispose()
-        Me.Finalize()
+        CloseRecordSet()
     End Sub
     Public Function Connection(ByVal constr As String) As Boolean
         Try
@@ -253,7 +253,7 @@ Public Class msRecordSet
             dadapter.UpdateCommand = cmdbld.GetUpdateCommand 'create an update command object
             dadapter.DeleteCommand = cmdbld.GetDeleteCommand 'create a delete command object
             dadapter.InsertCommand = cmdbld.GetInsertCommand 'create an insert command object
-            dadapter.Update(dset)
+            dadapter.Update(dset.Tables(0))
 
         Catch ex As Exception
             Update = False
@@ -269,7 +269,7 @@ Public Class msRecordSet
             found = False
             index = 0
             Do While found = False And index < dset.Tables(0).Rows.Count
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     ' support search for "Null"
                     If IsDBNull(dset.Tables(0).Rows(index)(columnName)) Then
                         found = True
@@ -315,7 +315,7 @@ Public Class msRecordSet
             found = False
             index = dset.Tables(0).Rows.Count - 1
             Do While found = False And index > -1
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     ' support search for "Null"
                     If IsDBNull(dset.Tables(0).Rows(index)(columnName)) Then
                         found = True
@@ -361,7 +361,7 @@ Public Class msRecordSet
             index -= 1
             found = False
             Do While found = False And index > -1
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     ' support search for "Null"
                     If IsDBNull(dset.Tables(0).Rows(index)(columnName)) Then
                         found = True
@@ -394,7 +394,7 @@ Public Class msRecordSet
             index += 1
             found = False
             Do While found = False And index < dset.Tables(0).Rows.Count
-                If criteria = Nothing Then
+                If criteria Is Nothing Then
                     ' support search for "Null"
                     If IsDBNull(dset.Tables(0).Rows(index)(columnName)) Then
                         found = True
@@ -427,6 +427,7 @@ Public Class msRecordSet
             dadapter = New OleDbDataAdapter(SQLQuery, conn)
             dadapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
             dadapter.MissingMappingAction = MissingMappingAction.Passthrough
+            dset = New DataSet
             dtable = dset.Tables.Add("Table")
             dadapter.Fill(dset, "Table")
             operation_finished = True
@@ -452,6 +453,7 @@ Public Class msRecordSet
             dadapter = New OleDbDataAdapter(SQLQuery, conn)
             dadapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
             dadapter.MissingMappingAction = MissingMappingAction.Passthrough
+            dset = New DataSet
             dtable = dset.Tables.Add("Table")
             dadapter.Fill(dset, "Table")
             operation_finished = True
@@ -578,15 +580,15 @@ Public Class msRecordSet
 
         For i = 0 To dtr.Table.Columns.Count - 1
             If LCase(dtr.Table.Columns.Item(i).ColumnName) = "id" Or LCase(dtr.Table.Columns.Item(i).ColumnName) = "idx" Then Continue For
+            If ColumnStr <> "" Then
+                ColumnStr &= ", "
+            End If
             If dtr.Item(i).GetType = GetType(String) Then
                 ColumnStr &= String.Format("{0} = '{1}'", dtr.Table.Columns.Item(i).ColumnName, DbNT(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)))
             ElseIf dtr.Item(i).GetType = GetType(Date) Then
-                ColumnStr &= String.Format("{0} = CAST('{1}' AS datetime)", dtr.Table.Columns.Item(i).ColumnName, CDate(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)).ToShortDateString & " " & FormatDateTime(CDate(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)), DateFormat.ShortTime))
+                ColumnStr &= String.Format("{0} = CAST('{1}' AS datetime)", dtr.Table.Columns.Item(i).ColumnName, CDate(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)).ToShortDateString & " " & CDate(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)).ToString("HH:mm:ss"))
             Else
                 ColumnStr &= String.Format("{0} = {1}", dtr.Table.Columns.Item(i).ColumnName, DbVal(dtr.Item(dtr.Table.Columns.Item(i).ColumnName)))
-            End If
-            If i < dtr.Table.Columns.Count - 1 Then
-                ColumnStr &= ", "
             End If
         Next
 
@@ -607,7 +609,7 @@ Public Class msRecordSet
             If TypeOf NValue Is String Then
                 UpSqlTotal &= String.Format("{0} = '{1}'", ColumnName, DbNT(NValue))
             ElseIf TypeOf NValue Is Date Then
-                UpSqlTotal &= String.Format("{0} = CAST('{1}' AS datetime)", ColumnName, CDate(NValue).ToShortDateString & " " & FormatDateTime(CDate(NValue), DateFormat.ShortTime))
+                UpSqlTotal &= String.Format("{0} = CAST('{1}' AS datetime)", ColumnName, CDate(NValue).ToShortDateString & " " & CDate(NValue).ToString("HH:mm:ss"))
             Else
                 UpSqlTotal &= String.Format("{0} = {1}", ColumnName, DbVal(NValue))
             End If

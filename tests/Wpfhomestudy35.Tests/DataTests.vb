@@ -224,6 +224,52 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub FindFirstWithZeroOrEmptyTextLocatesThatValueNotTheNullCell()
+        Exec("INSERT INTO result (userid, mark, BookName) VALUES (@id, NULL, 'A'), (@id, 0, ''), (@id, 5, NULL)")
+        Dim rs = OpenOwnRows()
+        rs.FindFirst("mark", 0)
+        Assert.Equal("", CStr(rs("BookName")))
+        Assert.Equal(1, rs.RecordsFound)
+        rs.FindFirst("BookName", "")
+        Assert.Equal(0, CInt(rs("mark")))
+        rs.CloseRecordSet()
+    End Sub
+
+    <Fact>
+    Public Sub MsRecordSetFindFirstWithZeroLocatesThatValueNotTheNullCell()
+        ' Its constructors need OLE DB, which is Windows-only; FindFirst reads only dset.
+        Dim ms = CType(RuntimeHelpers.GetUninitializedObject(GetType(msRecordSet)), msRecordSet)
+        ms.dset = New DataSet
+        Dim t = ms.dset.Tables.Add("Table")
+        t.Columns.Add("mark", GetType(Integer))
+        t.Rows.Add(DBNull.Value)
+        t.Rows.Add(0)
+        ms.FindFirst("mark", 0)
+        Assert.Equal(1, CInt(ms.AbsolutePosition))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAfterOpenRecordSetNewWithItsOwnTableNameSavesTheEdit()
+        InsertMarks()
+        Dim rs As New RecordSet
+        Assert.True(rs.Connection(CsUserstore))
+        Assert.True(rs.OpenRecordSetNew($"SELECT * FROM result WHERE userid = '{Uid}' ORDER BY idx", "result"))
+        rs("mark") = 88
+        Assert.True(rs.Update())
+        rs.CloseRecordSet()
+        Assert.Equal("88,2,3,4,5", CStr(Exec("SELECT GROUP_CONCAT(mark ORDER BY idx) FROM result WHERE userid = @id")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSqlMakeWithIdxLastLeavesNoCommaBeforeWhere()
+        Dim dt As New DataTable
+        dt.Columns.Add("BookName", GetType(String))
+        dt.Columns.Add("idx", GetType(Integer))
+        Dim row = dt.Rows.Add("A", 3)
+        Assert.Equal("Update result Set BookName = 'A' Where idx = 3", New RecordSet().UpdateSqlMake("result", row, "idx = 3"))
+    End Sub
+
+    <Fact>
     Public Sub MoveNextRunsToEofAndMoveFirstAndMovePreviousReturn()
         InsertMarks()
         Dim rs = OpenOwnRows()

@@ -281,12 +281,12 @@ Public Class ClsSqlMakerRuleTests
         Dim csm As New ClsSqlMaker("t", "", Nothing)
         csm.SetItem("d", New Date(1900, 1, 1))
         Assert.Equal("Insert into t (d) VALUES (now());", csm.Get_InsertSql())
-        ' The text comes from the short date and time patterns; pin the culture to keep it stable.
+        ' The date text comes from the short date pattern; pin the culture to keep it stable.
         Dim saved As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
         Try
             Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.InvariantCulture
             csm.SetItem("d", New Date(2024, 3, 5, 15, 20, 0))
-            Assert.Equal("Insert into t (d) VALUES (CAST('03/05/2024 15:20' AS datetime));", csm.Get_InsertSql())
+            Assert.Equal("Insert into t (d) VALUES (CAST('03/05/2024 15:20:00' AS datetime));", csm.Get_InsertSql())
         Finally
             Globalization.CultureInfo.CurrentCulture = saved
         End Try
@@ -311,5 +311,37 @@ Public Class ClsSqlMakerRuleTests
         Assert.Equal("Insert into t (flag, name) VALUES (0, 'kim');", csm.Get_InsertSql())
         Assert.False(CBool(row("flag")))
         Assert.Equal("kim", CStr(row("name")))
+    End Sub
+
+    <Fact>
+    Public Sub SetItem_WithRow_NullBooleanAndDateGetTheirFirstValue()
+        Dim dt As New DataTable
+        dt.Columns.Add("flag", GetType(Boolean))
+        dt.Columns.Add("d", GetType(Date))
+        Dim row As DataRow = dt.Rows.Add(DBNull.Value, DBNull.Value)
+
+        Dim csm As New ClsSqlMaker("t", "idx = 1", row)
+        csm.SetItem("flag", True)
+        csm.SetItem("d", New Date(1900, 1, 1))
+        Assert.Equal("Update t Set flag = 1, d = now() Where (idx = 1);", csm.Get_UpdateSql())
+    End Sub
+
+    <Fact>
+    Public Sub ZeroMySqlDate_BecomesQuotedCurrentTime()
+        ' The zero date is recognised by its text under Windows' Korean locale (short date yyyy-MM-dd).
+        Dim savedC As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Dim savedUi As Globalization.CultureInfo = Globalization.CultureInfo.CurrentUICulture
+        Try
+            Dim ko = CType(New Globalization.CultureInfo("ko-KR").Clone(), Globalization.CultureInfo)
+            ko.DateTimeFormat.ShortDatePattern = "yyyy-MM-dd"
+            Globalization.CultureInfo.CurrentCulture = ko
+            Globalization.CultureInfo.CurrentUICulture = ko
+            Dim csm As New ClsSqlMaker("t", "", Nothing)
+            csm.SetItem("d", New MySql.Data.Types.MySqlDateTime(0, 0, 0, 0, 0, 0, 0))
+            Assert.Matches("^Insert into t \(d\) VALUES \('\d{4}-\d\d-\d\d \d\d:\d\d:\d\d'\);$", csm.Get_InsertSql())
+        Finally
+            Globalization.CultureInfo.CurrentCulture = savedC
+            Globalization.CultureInfo.CurrentUICulture = savedUi
+        End Try
     End Sub
 End Class
