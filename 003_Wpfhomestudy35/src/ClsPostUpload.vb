@@ -28,16 +28,18 @@ Public Class ClsPostUpload
 
         Dim cp As New Clswcp("<ENCRYPTION_KEY>")
         Dim param As String = String.Format("fioexestr={0}&savepath={1}", "upfile", cp.Encrypt(savepath))
-        Dim client As New WebClient()
-        Dim uri As New Uri(url & param)
+        Using client As New WebClient()
+            Dim uri As New Uri(url & param)
 
-        client.UploadFile(uri, "POST", fileName)
+            client.UploadFile(uri, "POST", fileName)
+        End Using
 
         Console.WriteLine("File upload started.")
     End Sub
 
 
-    Public Shared Sub UploadFileCallback2()
+    Public Shared Sub UploadFileCallback2(ByVal sender As Object, ByVal e As UploadFileCompletedEventArgs)
+        CType(sender, WebClient).Dispose()
     End Sub
 
     Public Shared Sub UploadProgressCallback(ByVal sender As Object, ByVal e As UploadProgressChangedEventArgs)

@@ -93,7 +93,8 @@ Public Class ClsWebPost
             Req_Stream = resp.GetResponseStream()
             rStr = New System.IO.StreamReader(Req_Stream)
 
-            Return rStr.ReadToEnd()
+            postdata = rStr.ReadToEnd()
+            resp.Close()
 
         Catch ex As Exception
             MsgBox(ex.Message)

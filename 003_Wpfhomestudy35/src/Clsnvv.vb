@@ -35,7 +35,9 @@ Public Class Clsnvv
             End If
         End If
         nttscs.nspeaker = nspeaker
-        DnTTsque.Enqueue(nttscs)
+        SyncLock DnTTsque
+            DnTTsque.Enqueue(nttscs)
+        End SyncLock
 
     End Sub
 
@@ -48,12 +50,17 @@ Public Class Clsnvv
     End Sub
 
     Private Sub DnStart_fromQue()
-        If DnTTsque.Count > 0 Then
-            Dim nc As ttscs = DnTTsque.Dequeue
-
-
-            ttsFileSave_Google(nc.ttstring, nc.SaveFile, nc.nspeaker, nc.speed)
-            UploadFilePost_to186("/ttsdata/" & PreSchoolId_Var & "/", nc.SaveFile)
+        Dim nc As ttscs = Nothing
+        SyncLock DnTTsque
+            If DnTTsque.Count > 0 Then nc = DnTTsque.Dequeue
+        End SyncLock
+        If nc IsNot Nothing Then
+            Try
+                ttsFileSave_Google(nc.ttstring, nc.SaveFile, nc.nspeaker, nc.speed)
+                UploadFilePost_to186("/ttsdata/" & PreSchoolId_Var & "/", nc.SaveFile)
+            Catch ex As Exception
+                FC.TxtSave(nc.SaveFile & ".error", ex.Message.ToString)
+            End Try
             If DnTTsque.Count >= 0 Then
 
                 DnStart_fromQue()
@@ -74,10 +81,11 @@ Public Class Clsnvv
         Dim url As String = "http://" & PostServerIP & "/clsupload/clsupload.aspx?"
         Dim cp As New Clswcy.Clswcp("<ENCRYPTION_KEY>")
         Dim param As String = String.Format("fioexestr={0}&savepath={1}", "upfile", cp.Encrypt(savepath))
-        Dim client As New WebClient()
-        Dim uri As New Uri(url & param)
+        Using client As New WebClient()
+            Dim uri As New Uri(url & param)
 
-        client.UploadFile(uri, "POST", fileName)
+            client.UploadFile(uri, "POST", fileName)
+        End Using
 
         Console.WriteLine("File upload started.")
     End Sub
@@ -103,7 +111,7 @@ Public Class Clsnvv
             request.Headers.Add("X-NCP-APIGW-API-KEY", "<NCP_API_KEY>")
 
             request.Method = "POST"
-            Dim parameter As String = String.Format("speaker={0}&speed={1}&text={2}", nspeaker.ToString, CStr(speed), ttssourcetext)
+            Dim parameter As String = String.Format("speaker={0}&speed={1}&text={2}", nspeaker.ToString, CStr(speed), Uri.EscapeDataString(ttssourcetext))
 
             Dim byteParamaeter As Byte() = Text.Encoding.UTF8.GetBytes(parameter)
 
@@ -187,7 +195,7 @@ Public Class Clsnvv
                           }
                         }"
                 End If
-                rline = rline.Replace("<REPLACE_TEXT>", ttssourcetext.Replace("""", "\"""))
+                rline = rline.Replace("""<REPLACE_TEXT>""", JsonConvert.ToString(ttssourcetext))
 
                 streamWriter.Write(rline)
                 streamWriter.Flush()
@@ -205,7 +213,7 @@ Public Class Clsnvv
             End Using
 
         Catch ex As WebException
-
+            FC.TxtSave(SaveFile & ".error", ex.Message.ToString)
         End Try
     End Sub
 

@@ -70,6 +70,7 @@ Module ModBasic
             reqStream = postResp.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(reqStream)
             postdataurl = reader.ReadToEnd()
+            postResp.Close()
         Catch ex As Exception
             System.Windows.MessageBox.Show(ex.Message)
         End Try
@@ -89,6 +90,7 @@ Module ModBasic
             reqStream = postResp.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(reqStream)
             postdata = reader.ReadToEnd()
+            postResp.Close()
         Catch ex As Exception
             System.Windows.MessageBox.Show(ex.Message)
         End Try

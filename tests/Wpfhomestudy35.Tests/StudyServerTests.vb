@@ -136,6 +136,13 @@ Public Class StudyServerTests
     End Sub
 
     <Fact>
+    Public Sub SpeechOfTextOnTwoLinesIsSaved()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "tts" & NextId() & ".mp3")
+        Call New Clsnvv().ttsFileSave_Google("I like apples." & vbLf & "You like pears.", file)
+        Assert.True(IO.File.Exists(file))
+    End Sub
+
+    <Fact>
     Public Sub FailedSqlIsAFailureForOpenSql()
         Dim rs As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "engcamp")
         Assert.False(rs.OpenSql("SELECT * FROM no_such_table", False))
