@@ -12,9 +12,9 @@ Public Class ClsWebPost
         If passcwy Then
             Dim cwp As New Clswcy.Clswcp("YOUR_ENCRYPTION_KEY")
             Dim pwstr As String = cwp.Encrypt(Value)
-            paramcol.Add(Keyname & "=" & pwstr)
+            paramcol.Add(Keyname & "=" & Uri.EscapeDataString(pwstr))
         Else
-            paramcol.Add(Keyname & "=" & Value)
+            paramcol.Add(Keyname & "=" & Uri.EscapeDataString(Value))
         End If
 
 

@@ -3,8 +3,8 @@
 ' It answers what Wpfhomestudy35 sends, computed from the request, MariaDB and its files folder.
 ' Start: dotnet run --project stubs/StudyServer/StudyServer.vbproj -- stubs/StudyServer/server.ini
 '
-' Form bodies are "key=value&key=value&" and NOT URL-encoded (ClsWebPost, ModBasic.postdata), so
-' they are split raw. A failed form request answers 200 with a text "error: ..." body: the client
+' Form bodies are "key=value&key=value&" (ClsWebPost encodes its values, ModBasic.postdata sends
+' them as they are), split on & and = and URL-decoded as a form post is. A failed form request answers 200 with a text "error: ..." body: the client
 ' reads that as a failure (ClsWebPost.GetDt returns Nothing, DataTable.ReadXml throws), while an
 ' HTTP error status would make it show a message box and go on with an empty answer.
 Module Program
@@ -83,7 +83,7 @@ Module Program
         Console.WriteLine($"{req.HttpMethod} {req.Url.PathAndQuery} -> {ctx.Response.StatusCode}")
     End Sub
 
-    ''' <summary>Splits a raw "k=v&amp;k=v&amp;" body on &amp; and the first =, without URL-decoding.</summary>
+    ''' <summary>Splits a "k=v&amp;k=v&amp;" body on &amp; and the first =, and URL-decodes each part.</summary>
     Private Function ReadForm(req As HttpListenerRequest) As Dictionary(Of String, String)
         Dim body As String
         Using sr As New StreamReader(req.InputStream, Encoding.UTF8)
@@ -93,7 +93,7 @@ Module Program
         For Each pair In body.Split("&"c)
             If pair = "" Then Continue For
             Dim eq = pair.IndexOf("="c)
-            If eq < 0 Then form(pair) = "" Else form(pair.Substring(0, eq)) = pair.Substring(eq + 1)
+            If eq < 0 Then form(WebUtility.UrlDecode(pair)) = "" Else form(WebUtility.UrlDecode(pair.Substring(0, eq))) = WebUtility.UrlDecode(pair.Substring(eq + 1))
         Next
         Return form
     End Function

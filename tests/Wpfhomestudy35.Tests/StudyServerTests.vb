@@ -111,6 +111,14 @@ Public Class StudyServerTests
     End Sub
 
     <Fact>
+    Public Sub StudyPlanUpdateFindsAMethodWithAmpersandAndPlus()
+        ' The post MainWindow.Splanupdate makes when a study method name holds form characters.
+        Dim uid = "sp" & NextId()
+        Sql("studyserver", $"INSERT INTO splan (mem_id, StartNum, MMethod) VALUES ('{uid}', 1, '듣기&쓰기+1')")
+        Assert.Equal("1", Post(Host & "/run2.aspx", "exestr", "regsplan", "uid", uid, "mmthod", "듣기&쓰기+1", "lastnum", "1"))
+    End Sub
+
+    <Fact>
     Public Sub UploadedMediaIsListedAndServed()
         Dim modIdx = NextId().ToString()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), modIdx & "-0.mp3")
