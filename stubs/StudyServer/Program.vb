@@ -4,9 +4,10 @@
 ' Start: dotnet run --project stubs/StudyServer/StudyServer.vbproj -- stubs/StudyServer/server.ini
 '
 ' Form bodies are "key=value&key=value&" (ClsWebPost encodes its values, ModBasic.postdata sends
-' them as they are), split on & and = and URL-decoded as a form post is. A failed form request answers 200 with a text "error: ..." body: the client
-' reads that as a failure (ClsWebPost.GetDt returns Nothing, DataTable.ReadXml throws), while an
-' HTTP error status would make it show a message box and go on with an empty answer.
+' them as they are), split on & and = and URL-decoded as a form post is. A failed form request
+' answers 200 with a text "error: ..." body: the client reads that as a failure (ClsWebPost.GetDt
+' returns Nothing, DataTable.ReadXml throws), while an HTTP error status would make it show a
+' message box and go on with an empty answer.
 Module Program
     Private ReadOnly Ini As New IniFileVbTest.IniFile
     Private FilesRoot As String

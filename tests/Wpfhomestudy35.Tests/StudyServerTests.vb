@@ -141,13 +141,10 @@ Public Class StudyServerTests
         Dim bytes = IO.File.ReadAllBytes(file)
         Assert.True(bytes.Length > 100)
         Assert.True((bytes(0) = &H49 AndAlso bytes(1) = &H44 AndAlso bytes(2) = &H33) OrElse (bytes(0) = &HFF AndAlso (bytes(1) And &HE0) = &HE0), "not MP3")
-    End Sub
-
-    <Fact>
-    Public Sub SpeechOfTextOnTwoLinesIsSaved()
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "tts" & NextId() & ".mp3")
-        Call New Clsnvv().ttsFileSave_Google("I like apples." & vbLf & "You like pears.", file)
-        Assert.True(IO.File.Exists(file))
+        ' Text on two lines still makes a valid request.
+        Dim file2 = IO.Path.Combine(IO.Path.GetTempPath(), "tts" & NextId() & ".mp3")
+        tts.ttsFileSave_Google("I like apples." & vbLf & "You like pears.", file2)
+        Assert.True(IO.File.Exists(file2))
     End Sub
 
     <Fact>
