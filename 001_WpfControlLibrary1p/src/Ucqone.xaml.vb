@@ -57,9 +57,9 @@ Public Class Ucqone
     ''' <summary>
     ''' 動態設定選項
     ''' </summary>
-    ''' <param name="onum"></param>
-    Public Sub QMagicStr(onum As String())
-        If onum Is Nothing Then Exit Sub
+    ''' <param name="otexts"></param>
+    Public Sub QMagicStr(otexts As String())
+        If otexts Is Nothing Then Exit Sub
         If sponum Is Nothing Then Exit Sub
         If tbEx.Text = "" Then tbboxbr.Visibility = Visibility.Collapsed Else tbboxbr.Visibility = Visibility.Visible
 
@@ -70,13 +70,13 @@ Public Class Ucqone
         For i = 0 To 4
             ' Relies on sponum holding only o1 to o5, in that order.
             obj = sponum.Children(i)
-            If i <= UBound(onum) Then
-                ' Shown numbers are 1-based, so onum(0) appears as 1.
+            If i <= UBound(otexts) Then
+                ' Shown numbers are 1-based, so otexts(0) appears as 1.
                 obj.onum.Text = i + 1
-                obj.otext.Text = Replace(onum(i), "!!", "")
+                obj.otext.Text = Replace(otexts(i), "!!", "")
             End If
 
-            If i > UBound(onum) Then
+            If i > UBound(otexts) Then
                 obj.Visibility = Visibility.Collapsed
             Else
                 obj.Visibility = Visibility.Visible
