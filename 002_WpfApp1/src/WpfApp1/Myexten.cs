@@ -22,11 +22,11 @@ namespace WpfApp1
             return Text.Substring(Text.Length - TextLenth, TextLenth);
         }
 
-        public static string Mid(this string Text, int Startint, int Endint)
+        public static string Mid(this string Text, int Startint, int Lengthint)
         {
 
             if (Startint < Text.Length)
-                return Text.Substring(Startint, Math.Min(Endint, Text.Length - Startint));
+                return Text.Substring(Startint, Math.Min(Lengthint, Text.Length - Startint));
             else
                 return Text;
         }
