@@ -33,7 +33,7 @@ namespace WpfApp1
 
         public static string Mid(this string Text, int Startint)
         {
-            if (Startint < Text.Length || Startint < Text.Length)
+            if (Startint < Text.Length)
                 return Text.Substring(Startint, Text.Length - Startint);
             else
                 return Text;
@@ -126,7 +126,7 @@ namespace WpfApp1
                 return 0;
             }
 
-            return (double)Convert.ToDouble(sdtr==null?0:sdtr);
+            return Convert.ToDouble(sdtr==null?0:sdtr);
         }
 
         public static int Dnint(this Object sdtr)
@@ -310,17 +310,15 @@ namespace WpfApp1
         /// <returns></returns>
         public static string StripTag(this string txt )
         {
-            string Rentxt = txt;
-            if (string.IsNullOrEmpty(txt)) { Rentxt = ""; return Rentxt; }
+            if (string.IsNullOrEmpty(txt)) return "";
 
             // Text with neither angle bracket is returned unchanged, without any br or nbsp
             // replacement.
-            if ((!txt.Contains(">"))&(!txt.Contains("<")))   return Rentxt;
+            if ((!txt.Contains(">"))&(!txt.Contains("<")))   return txt;
 
             // The tag forms br and p and the entity nbsp are replaced before splitting on "<", so
             // they become line breaks or spaces instead of being removed with the other tags.
             string copycode = txt.Replace("<br>","\n").Replace("<p>","\n").Replace("<BR>","\n").Replace("<P>","\n").Replace("&nbsp;"," ");
-            Rentxt = "";
             int onnum;
             string onstr = "";
             System.Text.StringBuilder sb = new System.Text.StringBuilder();
