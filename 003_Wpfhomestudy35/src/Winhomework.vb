@@ -198,7 +198,6 @@ Partial Public Class Winhomework
         Dim jo1 As JObject = JObject.Parse(vcstr)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = Tset.QdbAll.Clone
         For Each prop In jo1.Properties
             dr = tdt.NewRow
@@ -208,7 +207,6 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             dr("Que") = jo2("word")
             dr("Ans") = jo2("mean_k")
             dr("QExplain") = jo2("mean_e")
@@ -325,11 +323,9 @@ Partial Public Class Winhomework
     Private Sub VctoQdbFromSavejson(ByRef vcstr As String)
 
         Dim jo1 As JObject = JObject.Parse(vcstr)
-        Dim arrsrc As JArray = JArray.Parse(jo1("words").ToString)
-        Dim arrJson As JArray = arrsrc
+        Dim arrJson As JArray = JArray.Parse(jo1("words").ToString)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = QdbAll.Clone
         For Each token As JToken In arrJson
             dr = tdt.NewRow
@@ -339,7 +335,6 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             dr("Que") = jo2("word")
             dr("Ans") = jo2("mean_k")
             dr("QExplain") = jo2("mean_e")
@@ -351,11 +346,9 @@ Partial Public Class Winhomework
     End Sub
     Private Sub VctoQdbFromjson(ByRef vcstrarryst As String)
 
-        Dim arrsrc As JArray = JArray.Parse(vcstrarryst)
-        Dim arrJson As JArray = arrsrc
+        Dim arrJson As JArray = JArray.Parse(vcstrarryst)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = QdbAll.Clone
         For Each token As JToken In arrJson
             dr = tdt.NewRow
@@ -365,7 +358,6 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             Dim typemap As JToken = jo2("type")
             Select Case CStr(typemap)
                 Case "ew2km"
@@ -392,7 +384,6 @@ Partial Public Class Winhomework
     End Sub
     Private Function orrtoobj(qonly As String, arrstr As Array) As Object
         For iswhere As Integer = 0 To UBound(arrstr)
-            Dim isplusidx As Integer = iswhere + 1
             Dim isdx_str As String = "(|" & iswhere + 1 & ")"
             qonly = qonly & vbCrLf & isdx_str & Trim(CW.LRvbcrlf(arrstr(iswhere)))
         Next
@@ -450,7 +441,6 @@ Partial Public Class Winhomework
         QdbAll.Columns("idx").Unique = False
         Dim dtbc As DataTable = QdbAll.Copy()
         Dim drbc As DataRow = dtbc.NewRow
-        Dim irowcont As Integer = 0
 
         For ix As Integer = 0 To UBound(senstr)
             senstr(ix) = CW.linetrim(senstr(ix), True)
@@ -462,7 +452,6 @@ Partial Public Class Winhomework
                     drbc("nameindex") = 0
                     drbc("Qtype") = QtypeNum.studymaster
                     drbc("odabcnt") = 0
-                    irowcont += 1
                     drbc("Que") = senstr(ix)
                 Case 1
                     drbc("QExplain") = senstr(ix)
@@ -542,7 +531,6 @@ Partial Public Class Winhomework
     Private Function Gethw_fromvcpaper(mod_id As String, mod_idx As String, ischecked As Boolean) As String
         Try
             Gethw_fromvcpaper = ""
-            Dim dt As New DataTable
             If mod_id = "quiz" Then
                 TotNowViewMode = hwmode.quiz
             Else
@@ -1120,13 +1108,6 @@ Partial Public Class Winhomework
         If contenttab.SelectedIndex > 0 Then
             GetClassidx()
 
-            Dim CPR As ClsPostRecordSet
-            If Tot2ServerIP = "203.0.113.10" Then
-                CPR = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot3, "store")
-            Else
-                CPR = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot2, "store")
-            End If
-
             Select Case contenttab.SelectedIndex
                 Case 1
                     If getbc = False Then
@@ -1644,15 +1625,12 @@ Partial Public Class Winhomework
                         End If
 
                         uchw.tbrepeat.Text = DbVal(rw("repeated"))
-                        Dim endday As New DateTime(ct.MyTintToDate(DbVal(rw("end"))).Year, ct.MyTintToDate(DbVal(rw("end"))).Month, ct.MyTintToDate(DbVal(rw("end"))).Day)
-                        Dim remainday As Double = endday.Subtract(Now.Date).Days
 
 
                         Dim y As Date = ct.MyTintToDate(DbVal(rw("begin"))).Date
                         Dim n As Date = ct.MyTintToDate(DbVal(rw("end")))
                         uchw.tbstart.Text = y.ToString("yy-MM-dd") & "(" & GetDayOfWeek(y.DayOfWeek) & ") ~"
                         uchw.tbend.Text = n.ToString("MM-dd") & "(" & GetDayOfWeek(n.DayOfWeek) & ") 까지"
-                        Dim dayz As Integer = n.Subtract(y).Days
                         If DbVal(rw("complete")) <= 100 Then
                             uchw.pgbar.Value = DbVal(rw("complete"))
                         ElseIf DbVal(rw("complete")) < 0 Then
