@@ -12,7 +12,6 @@ Public Class WinReport
             MsgBox("오류신고할 내용이 없습니다.")
             Exit Sub
         End If
-        Dim rs As New RecordSet
         ' Without a question row, the window closes with nothing sent.
         If nowqdtr IsNot Nothing Then
             Dim mylvar As New ClsMysql
