@@ -1164,7 +1164,7 @@ Partial Public Class Winhomework
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = CType(usbh, Uchwlistitem).DataContext
+                    Dim dtr As DataRow = usbh.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.bc
                     TotExam_Complete = False
@@ -1275,7 +1275,7 @@ Partial Public Class Winhomework
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = CType(usbh, Uchwlistitem).DataContext
+                    Dim dtr As DataRow = usbh.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.vc
                     TotExam_Complete = False
