@@ -26,7 +26,7 @@ Partial Public Class Winhomework
     Public Sub refreshlist()
         Select Case contenttab.SelectedIndex
             Case 0
-                If ckback.Visibility = 0 Then
+                If ckback.Visibility = Visibility.Visible Then
                     Readhomework(ckback.IsChecked)
                 End If
             Case 1
@@ -34,7 +34,7 @@ Partial Public Class Winhomework
             Case 2
                 readvc(now_vctree_idx)
             Case 3
-                If ckback.Visibility = 0 Then
+                If ckback.Visibility = Visibility.Visible Then
                     Readhomework(ckback.IsChecked)
                 End If
 
@@ -1333,14 +1333,14 @@ Partial Public Class Winhomework
     End Sub
 
     Private Sub ckback_Checked(sender As Object, e As RoutedEventArgs) Handles ckback.Checked
-        If ckback.Visibility = 0 Then
+        If ckback.Visibility = Visibility.Visible Then
             Readhomework(True)
         End If
 
     End Sub
 
     Private Sub ckback_Unchecked_1(sender As Object, e As RoutedEventArgs) Handles ckback.Unchecked
-        If ckback.Visibility = 0 Then
+        If ckback.Visibility = Visibility.Visible Then
             Readhomework(False)
         End If
 
