@@ -361,16 +361,16 @@ Partial Public Class Winhomework
             Dim typemap As JToken = jo2("type")
             Select Case CStr(typemap)
                 Case "ew2km"
-                    dr("Que") = orrtoobj(CStr(jo2("word")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("word")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
                 Case "km2ew"
-                    dr("Que") = orrtoobj(CStr(jo2("mean_k")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("mean_k")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
                 Case "km2ew_w"
                     dr("Que") = jo2("mean_k")
                     dr("Ans") = jo2("word")
                 Case "em2ew"
-                    dr("Que") = orrtoobj(CStr(jo2("mean_e")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("mean_e")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
             End Select
             dr("QExplain") = jo2("mean_e")
@@ -382,10 +382,10 @@ Partial Public Class Winhomework
         QdbAll.Columns("idx").Unique = False
         QdbAll_Dv = New DataView(QdbAll)
     End Sub
-    Private Function orrtoobj(qonly As String, arrstr As Array) As Object
-        For iswhere As Integer = 0 To UBound(arrstr)
-            Dim isdx_str As String = "(|" & iswhere + 1 & ")"
-            qonly = qonly & vbCrLf & isdx_str & Trim(CW.LRvbcrlf(arrstr(iswhere)))
+    Private Function QuestionWithChoices(qonly As String, arrstr As Array) As Object
+        For ichoice As Integer = 0 To UBound(arrstr)
+            Dim choicemark As String = "(|" & ichoice + 1 & ")"
+            qonly = qonly & vbCrLf & choicemark & Trim(CW.LRvbcrlf(arrstr(ichoice)))
         Next
         Return qonly
     End Function
@@ -563,13 +563,13 @@ Partial Public Class Winhomework
                     Next
                     arra = Split(str1, "s:")
                     Dim dic As New Dictionary(Of String, String)
-                    Dim strs As String = ""
+                    Dim key As String = ""
                     For ic As Integer = 1 To UBound(arra)
                         If ic Mod 2 = 1 Then
-                            strs = CW.GulFindOut(arra(ic), """", """")
+                            key = CW.GulFindOut(arra(ic), """", """")
                         Else
-                            If Not (dic.ContainsKey(strs)) Then
-                                dic.Add(strs, TotJsonLengthTrim(arra(ic)))
+                            If Not (dic.ContainsKey(key)) Then
+                                dic.Add(key, TotJsonLengthTrim(arra(ic)))
                             End If
                         End If
                     Next
@@ -1097,8 +1097,8 @@ Partial Public Class Winhomework
         tvi.Header = dtr("text")
         tvi.Name = "bc" & dtr("idx")
 
-        Dim bo As String = dtr("path") + DbNT(dtr("idx"), "") + "/"
-        If (From dr As DataRow In dtr.Table Where dr("path") = bo).Count > 0 Then
+        Dim childpath As String = dtr("path") + DbNT(dtr("idx"), "") + "/"
+        If (From dr As DataRow In dtr.Table Where dr("path") = childpath).Count > 0 Then
             tvi.Items.Add("Loading...")
         End If
         Return tvi
@@ -1159,12 +1159,12 @@ Partial Public Class Winhomework
 
 
                 End If
-                Dim usbh As Uchwlistitem = lbbc.SelectedItem
-                If Not usbh Is Nothing Then
+                Dim uchw As Uchwlistitem = lbbc.SelectedItem
+                If Not uchw Is Nothing Then
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = usbh.DataContext
+                    Dim dtr As DataRow = uchw.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.bc
                     TotExam_Complete = False
@@ -1270,12 +1270,12 @@ Partial Public Class Winhomework
 
 
                 End If
-                Dim usbh As Uchwlistitem = lbvc.SelectedItem
-                If Not usbh Is Nothing Then
+                Dim uchw As Uchwlistitem = lbvc.SelectedItem
+                If Not uchw Is Nothing Then
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = usbh.DataContext
+                    Dim dtr As DataRow = uchw.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.vc
                     TotExam_Complete = False
