@@ -26,7 +26,7 @@ Partial Public Class Winhomework
     Public Sub refreshlist()
         Select Case contenttab.SelectedIndex
             Case 0
-                If ckback.Visibility = 0 Then
+                If ckback.Visibility = Visibility.Visible Then
                     Readhomework(ckback.IsChecked)
                 End If
             Case 1
@@ -34,7 +34,7 @@ Partial Public Class Winhomework
             Case 2
                 readvc(now_vctree_idx)
             Case 3
-                If ckback.Visibility = 0 Then
+                If ckback.Visibility = Visibility.Visible Then
                     Readhomework(ckback.IsChecked)
                 End If
 
@@ -198,7 +198,6 @@ Partial Public Class Winhomework
         Dim jo1 As JObject = JObject.Parse(vcstr)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = Tset.QdbAll.Clone
         For Each prop In jo1.Properties
             dr = tdt.NewRow
@@ -208,7 +207,6 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             dr("Que") = jo2("word")
             dr("Ans") = jo2("mean_k")
             dr("QExplain") = jo2("mean_e")
@@ -325,11 +323,9 @@ Partial Public Class Winhomework
     Private Sub VctoQdbFromSavejson(ByRef vcstr As String)
 
         Dim jo1 As JObject = JObject.Parse(vcstr)
-        Dim arrsrc As JArray = JArray.Parse(jo1("words").ToString)
-        Dim arrJson As JArray = arrsrc
+        Dim arrJson As JArray = JArray.Parse(jo1("words").ToString)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = QdbAll.Clone
         For Each token As JToken In arrJson
             dr = tdt.NewRow
@@ -339,7 +335,6 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             dr("Que") = jo2("word")
             dr("Ans") = jo2("mean_k")
             dr("QExplain") = jo2("mean_e")
@@ -351,11 +346,9 @@ Partial Public Class Winhomework
     End Sub
     Private Sub VctoQdbFromjson(ByRef vcstrarryst As String)
 
-        Dim arrsrc As JArray = JArray.Parse(vcstrarryst)
-        Dim arrJson As JArray = arrsrc
+        Dim arrJson As JArray = JArray.Parse(vcstrarryst)
         Dim jo2 As JObject
         Dim dr As DataRow = QdbAll.NewRow
-        Dim icnt As Integer = 0
         Dim tdt As DataTable = QdbAll.Clone
         For Each token As JToken In arrJson
             dr = tdt.NewRow
@@ -365,20 +358,19 @@ Partial Public Class Winhomework
             dr("nameindex") = 0
             dr("Qtype") = 1
             dr("odabcnt") = 0
-            icnt += 1
             Dim typemap As JToken = jo2("type")
             Select Case CStr(typemap)
                 Case "ew2km"
-                    dr("Que") = orrtoobj(CStr(jo2("word")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("word")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
                 Case "km2ew"
-                    dr("Que") = orrtoobj(CStr(jo2("mean_k")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("mean_k")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
                 Case "km2ew_w"
                     dr("Que") = jo2("mean_k")
                     dr("Ans") = jo2("word")
                 Case "em2ew"
-                    dr("Que") = orrtoobj(CStr(jo2("mean_e")), jo2("ex").ToArray())
+                    dr("Que") = QuestionWithChoices(CStr(jo2("mean_e")), jo2("ex").ToArray())
                     dr("Ans") = Val(jo2("a")) + 1
             End Select
             dr("QExplain") = jo2("mean_e")
@@ -390,11 +382,10 @@ Partial Public Class Winhomework
         QdbAll.Columns("idx").Unique = False
         QdbAll_Dv = New DataView(QdbAll)
     End Sub
-    Private Function orrtoobj(qonly As String, arrstr As Array) As Object
-        For iswhere As Integer = 0 To UBound(arrstr)
-            Dim isplusidx As Integer = iswhere + 1
-            Dim isdx_str As String = "(|" & iswhere + 1 & ")"
-            qonly = qonly & vbCrLf & isdx_str & Trim(CW.LRvbcrlf(arrstr(iswhere)))
+    Private Function QuestionWithChoices(qonly As String, arrstr As Array) As Object
+        For ichoice As Integer = 0 To UBound(arrstr)
+            Dim choicemark As String = "(|" & ichoice + 1 & ")"
+            qonly = qonly & vbCrLf & choicemark & Trim(CW.LRvbcrlf(arrstr(ichoice)))
         Next
         Return qonly
     End Function
@@ -450,7 +441,6 @@ Partial Public Class Winhomework
         QdbAll.Columns("idx").Unique = False
         Dim dtbc As DataTable = QdbAll.Copy()
         Dim drbc As DataRow = dtbc.NewRow
-        Dim irowcont As Integer = 0
 
         For ix As Integer = 0 To UBound(senstr)
             senstr(ix) = CW.linetrim(senstr(ix), True)
@@ -462,7 +452,6 @@ Partial Public Class Winhomework
                     drbc("nameindex") = 0
                     drbc("Qtype") = QtypeNum.studymaster
                     drbc("odabcnt") = 0
-                    irowcont += 1
                     drbc("Que") = senstr(ix)
                 Case 1
                     drbc("QExplain") = senstr(ix)
@@ -542,7 +531,6 @@ Partial Public Class Winhomework
     Private Function Gethw_fromvcpaper(mod_id As String, mod_idx As String, ischecked As Boolean) As String
         Try
             Gethw_fromvcpaper = ""
-            Dim dt As New DataTable
             If mod_id = "quiz" Then
                 TotNowViewMode = hwmode.quiz
             Else
@@ -575,13 +563,13 @@ Partial Public Class Winhomework
                     Next
                     arra = Split(str1, "s:")
                     Dim dic As New Dictionary(Of String, String)
-                    Dim strs As String = ""
+                    Dim key As String = ""
                     For ic As Integer = 1 To UBound(arra)
                         If ic Mod 2 = 1 Then
-                            strs = CW.GulFindOut(arra(ic), """", """")
+                            key = CW.GulFindOut(arra(ic), """", """")
                         Else
-                            If Not (dic.ContainsKey(strs)) Then
-                                dic.Add(strs, TotJsonLengthTrim(arra(ic)))
+                            If Not (dic.ContainsKey(key)) Then
+                                dic.Add(key, TotJsonLengthTrim(arra(ic)))
                             End If
                         End If
                     Next
@@ -1109,8 +1097,8 @@ Partial Public Class Winhomework
         tvi.Header = dtr("text")
         tvi.Name = "bc" & dtr("idx")
 
-        Dim bo As String = dtr("path") + DbNT(dtr("idx"), "") + "/"
-        If (From dr As DataRow In dtr.Table Where dr("path") = bo).Count > 0 Then
+        Dim childpath As String = dtr("path") + DbNT(dtr("idx"), "") + "/"
+        If (From dr As DataRow In dtr.Table Where dr("path") = childpath).Count > 0 Then
             tvi.Items.Add("Loading...")
         End If
         Return tvi
@@ -1119,13 +1107,6 @@ Partial Public Class Winhomework
     Private Sub contenttab_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles contenttab.SelectionChanged
         If contenttab.SelectedIndex > 0 Then
             GetClassidx()
-
-            Dim CPR As ClsPostRecordSet
-            If Tot2ServerIP = "203.0.113.10" Then
-                CPR = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot3, "store")
-            Else
-                CPR = New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot2, "store")
-            End If
 
             Select Case contenttab.SelectedIndex
                 Case 1
@@ -1178,12 +1159,12 @@ Partial Public Class Winhomework
 
 
                 End If
-                Dim usbh As Uchwlistitem = lbbc.SelectedItem
-                If Not usbh Is Nothing Then
+                Dim uchw As Uchwlistitem = lbbc.SelectedItem
+                If Not uchw Is Nothing Then
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = CType(usbh, Uchwlistitem).DataContext
+                    Dim dtr As DataRow = uchw.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.bc
                     TotExam_Complete = False
@@ -1289,12 +1270,12 @@ Partial Public Class Winhomework
 
 
                 End If
-                Dim usbh As Uchwlistitem = lbvc.SelectedItem
-                If Not usbh Is Nothing Then
+                Dim uchw As Uchwlistitem = lbvc.SelectedItem
+                If Not uchw Is Nothing Then
                     mwin.pg.Value = 0
                     mwin.qsl.Value = 0
                     mwin.lbbcmain.Items.Clear()
-                    Dim dtr As DataRow = CType(usbh, Uchwlistitem).DataContext
+                    Dim dtr As DataRow = uchw.DataContext
                     TotHwDtr = dtr
                     TotMode = hwmode.vc
                     TotExam_Complete = False
@@ -1352,14 +1333,14 @@ Partial Public Class Winhomework
     End Sub
 
     Private Sub ckback_Checked(sender As Object, e As RoutedEventArgs) Handles ckback.Checked
-        If ckback.Visibility = 0 Then
+        If ckback.Visibility = Visibility.Visible Then
             Readhomework(True)
         End If
 
     End Sub
 
     Private Sub ckback_Unchecked_1(sender As Object, e As RoutedEventArgs) Handles ckback.Unchecked
-        If ckback.Visibility = 0 Then
+        If ckback.Visibility = Visibility.Visible Then
             Readhomework(False)
         End If
 
@@ -1644,15 +1625,12 @@ Partial Public Class Winhomework
                         End If
 
                         uchw.tbrepeat.Text = DbVal(rw("repeated"))
-                        Dim endday As New DateTime(ct.MyTintToDate(DbVal(rw("end"))).Year, ct.MyTintToDate(DbVal(rw("end"))).Month, ct.MyTintToDate(DbVal(rw("end"))).Day)
-                        Dim remainday As Double = endday.Subtract(Now.Date).Days
 
 
                         Dim y As Date = ct.MyTintToDate(DbVal(rw("begin"))).Date
                         Dim n As Date = ct.MyTintToDate(DbVal(rw("end")))
                         uchw.tbstart.Text = y.ToString("yy-MM-dd") & "(" & GetDayOfWeek(y.DayOfWeek) & ") ~"
                         uchw.tbend.Text = n.ToString("MM-dd") & "(" & GetDayOfWeek(n.DayOfWeek) & ") 까지"
-                        Dim dayz As Integer = n.Subtract(y).Days
                         If DbVal(rw("complete")) <= 100 Then
                             uchw.pgbar.Value = DbVal(rw("complete"))
                         ElseIf DbVal(rw("complete")) < 0 Then
