@@ -1,9 +1,6 @@
 Imports Wpfhomestudy35.ModBasic
 Imports Wpfhomestudy35.ClsMysql
 Imports Wpfhomestudy35.ClsWord
-Imports FWordBoardp.ModuleCom
-Imports Wpfhomestudy35.JsonOption
-Imports Wpfhomestudy35.Speech
 Imports System.Data
 Imports System.Text.RegularExpressions
 Imports System.Windows
