@@ -203,11 +203,9 @@ Module ModBasic
         hwStrip = ""
         Dim strtemp As String
         Dim arrtemp() As String
-        Dim wiki As Double
         If jsonstr.Length > 2 Then
             If Mid(jsonstr, 1, 2) = "s:" Then
                 arrtemp = Split(jsonstr, ":")
-                wiki = Val(arrtemp(1))
                 strtemp = arrtemp(1)
                 hwStrip = Mid(jsonstr, strtemp.Length + 4)
             End If
@@ -294,7 +292,6 @@ Module ModBasic
 
                 If StopRandom Then
                     For aa = 0 To UBound(arrStrTemp)
-                        Dim mySteng = aa + 1
                         strNum = "(|" & aa + 1 & ")"
 
                         strmain = strmain + vbNewLine + strNum + Trim(CW.LRvbcrlf(arrStrTemp(aa).Replace("!!", "")))
@@ -306,7 +303,6 @@ Module ModBasic
 
 
                     For aa = 0 To UBound(arrStrTemp)
-                        Dim mySteng = aa + 1
                         strNum = "(|" & aa + 1 & ")"
                         If InStr(arrStrTemp(aa), "!!") <> 0 Then
                             qdtr("Ans") = aa + 1
