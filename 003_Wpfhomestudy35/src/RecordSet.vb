@@ -95,8 +95,7 @@ Public Class RecordSet
     End Sub
 
     Function ConnectionMjb(Optional Dbname As String = "jwmjb") As Boolean
-        Dim rtBool As Boolean = Connection("DATABASE=" & Dbname & ";SERVER=" & WinServerIP & ";user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;" & "Allow Zero Datetime=True;")
-        Return rtBool
+        Return Connection("DATABASE=" & Dbname & ";SERVER=" & WinServerIP & ";user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;" & "Allow Zero Datetime=True;")
     End Function
 
     ''' <summary>
@@ -691,8 +690,7 @@ Public Class RecordSet
         ' Unlike OpenOneShot, the connection state stays set, so Requery and further OpenRecordSet
         ' calls can reuse it.
         Me.Connection("DATABASE=" & DbName & ";SERVER=" & WinServerIP & ";user id=dbuser;password=YOUR_DB_PASSWORD;port=3306;charset=utf8;" & "Allow Zero Datetime=True;")
-        Dim boolTemp As Boolean = OpenRecordSet(SQLstr)
-        Return boolTemp
+        Return OpenRecordSet(SQLstr)
     End Function
 
 
@@ -717,7 +715,6 @@ Public Class RecordSet
     End Function
     Function UpdateSqlMake(TableName As String, dtr As DataRow, WhereStr As String) As String
         '2021.07.24
-        Dim RtStr As String
         Dim updatestr As String = ""
 
         Dim StrType As Type = GetType(String)
@@ -740,8 +737,7 @@ Public Class RecordSet
             End If
         Next
         ' WhereStr is inserted as given; GetWhereSqlStr builds one term of it.
-        RtStr = String.Format("Update {0} Set {1} Where {2}", TableName, updatestr, WhereStr)
-        Return RtStr
+        Return String.Format("Update {0} Set {1} Where {2}", TableName, updatestr, WhereStr)
     End Function
 
     ''' <summary>
@@ -795,8 +791,7 @@ Public Class RecordSet
         End Try
     End Function
     Function MyDt(nowDatetime As DateTime) As MySqlDateTime
-        Dim DtTemp As MySqlDateTime = New MySqlDateTime(nowDatetime)
-        Return DtTemp
+        Return New MySqlDateTime(nowDatetime)
     End Function
     ''' <summary>
     ''' Gives 1 or 0 for storing a Boolean in an integer column.
