@@ -708,7 +708,7 @@ Public Class RecordSet
         If TypeString Then
             ' A DataColumn formats as its column name. With TypeString True the value is escaped
             ' and quoted as a string; otherwise DbVal formats it.
-            Return String.Format("{0} = '{1}'", ColumnName, MySqlHelper.EscapeString(CStr(DbNT(Dtr(ColumnName), ""))))
+            Return String.Format("{0} = '{1}'", ColumnName, MySqlHelper.EscapeString(DbNT(Dtr(ColumnName), "")))
         Else
             Return String.Format("{0} = {1}", ColumnName, DbVal(Dtr(ColumnName)))
         End If
@@ -725,7 +725,7 @@ Public Class RecordSet
                     updatestr = updatestr & ", "
                 End If
                 If dtr.Item(i00).GetType = StrType Then
-                    updatestr = updatestr & String.Format("{0} = '{1}'", dtr.Table.Columns(i00).ColumnName, MySqlHelper.EscapeString(CStr(DbNT(dtr.Item(dtr.Table.Columns(i00).ColumnName), ""))))
+                    updatestr = updatestr & String.Format("{0} = '{1}'", dtr.Table.Columns(i00).ColumnName, MySqlHelper.EscapeString(DbNT(dtr.Item(dtr.Table.Columns(i00).ColumnName), "")))
                 Else
                     ' Dates are written as the current culture's short date plus HH:mm:ss.
                     If (dtr.Item(i00).GetType = GetType(Date)) Then
@@ -763,7 +763,7 @@ Public Class RecordSet
             UpSqlTotal &= ", "
         End If
         If TypeOf NValue Is String Then
-            UpSqlTotal &= String.Format("{0} = '{1}'", ColumnName, MySqlHelper.EscapeString(CStr(DbNT(NValue, ""))))
+            UpSqlTotal &= String.Format("{0} = '{1}'", ColumnName, MySqlHelper.EscapeString(DbNT(NValue, "")))
         ElseIf TypeOf NValue Is Date Then
             UpSqlTotal &= String.Format("{0} = CAST('{1}' AS datetime)", ColumnName, CDate(NValue).ToShortDateString & " " & CDate(NValue).ToString("HH:mm:ss"))
         Else
