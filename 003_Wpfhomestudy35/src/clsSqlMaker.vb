@@ -30,13 +30,13 @@ Public Class ClsSqlMaker
 
     Public Sub SetItem(ColumnName As String, NewValue As Object)
         Dim CurItemData As New ItemData
-        Dim [Ctype] As String = ""
+        Dim columnType As String = ""
         If NDtr Is Nothing Then
 
-            [Ctype] = NewValue.GetType.FullName.ToString()
-            [Ctype] = [Ctype].Replace("System.", "")
-            [Ctype] = [Ctype].Replace("MySql.Data.Types.", "")
-            CurItemData.ColumnType = [Ctype]
+            columnType = NewValue.GetType.FullName.ToString()
+            columnType = columnType.Replace("System.", "")
+            columnType = columnType.Replace("MySql.Data.Types.", "")
+            CurItemData.ColumnType = columnType
 
         Else
             If NewValue IsNot Nothing Then
@@ -46,10 +46,10 @@ Public Class ClsSqlMaker
             End If
             '만약 NDtr 에 값이 있을 경우에
             '값의 형식을 알아내어 있으면서 그 테이블의 형식하고 다르면 테이블에 재지정한다.
-            [Ctype] = NDtr.Table.Columns(ColumnName).DataType.Name.ToString()
-            [Ctype] = [Ctype].Replace("System.", "")
-            [Ctype] = [Ctype].Replace("MySql.Data.Types.", "")
-            CurItemData.ColumnType = [Ctype]
+            columnType = NDtr.Table.Columns(ColumnName).DataType.Name.ToString()
+            columnType = columnType.Replace("System.", "")
+            columnType = columnType.Replace("MySql.Data.Types.", "")
+            CurItemData.ColumnType = columnType
             Select Case CurItemData.ColumnType
 
                 Case "Boolean"
