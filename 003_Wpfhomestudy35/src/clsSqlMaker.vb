@@ -33,7 +33,7 @@ Public Class ClsSqlMaker
         Dim columnType As String = ""
         If NDtr Is Nothing Then
 
-            columnType = NewValue.GetType.FullName.ToString()
+            columnType = NewValue.GetType.FullName
             columnType = columnType.Replace("System.", "")
             columnType = columnType.Replace("MySql.Data.Types.", "")
             CurItemData.ColumnType = columnType
@@ -46,7 +46,7 @@ Public Class ClsSqlMaker
             End If
             '만약 NDtr 에 값이 있을 경우에
             '값의 형식을 알아내어 있으면서 그 테이블의 형식하고 다르면 테이블에 재지정한다.
-            columnType = NDtr.Table.Columns(ColumnName).DataType.Name.ToString()
+            columnType = NDtr.Table.Columns(ColumnName).DataType.Name
             columnType = columnType.Replace("System.", "")
             columnType = columnType.Replace("MySql.Data.Types.", "")
             CurItemData.ColumnType = columnType
@@ -194,8 +194,7 @@ Public Class ClsSqlMaker
                     NV = CType(NValue.Columnvalue, MySql.Data.Types.MySqlDateTime)
 
                     If NV.ToString = "0000-00-00 오전 12:00:00" Then
-                        Dim Ndate As Date = Now()
-                        RStr = String.Format("'{0}'", Ndate.ToString("u").Replace("Z", ""))
+                        RStr = String.Format("'{0}'", Now().ToString("u").Replace("Z", ""))
                         Return RStr
                     End If
 
