@@ -49,7 +49,7 @@ Public Class ClsMysql
         Try
             ' The string is only set while the connection is closed, so calling another Connection
             ' method on an open instance keeps the first server.
-            If conn.State = 0 Then
+            If conn.State = ConnectionState.Closed Then
                 ' Allow Zero Datetime makes date columns come back as MySqlDateTime, which is what
                 ' CmyDateStr and CmyDateTime take; Pooling=false opens a new physical connection
                 ' each time.
@@ -72,7 +72,7 @@ Public Class ClsMysql
             If ModBasic.PreSchoolId_Tot2IP = "" Then
                 Exit Sub
             End If
-            If conn.State = 0 Then
+            If conn.State = ConnectionState.Closed Then
                 Server2IP = ModBasic.PreSchoolId_Tot2IP
                 conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=" & Server2IP & ";" _
                          & "user id=YOUR_USER;password=YOUR_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;Allow user variables=True;Pooling=false;"
@@ -85,7 +85,7 @@ Public Class ClsMysql
     End Sub
     Sub Connection_103(Optional ByVal DbName As String = "qdb")
         Try
-            If conn.State = 0 Then
+            If conn.State = ConnectionState.Closed Then
                 conn.ConnectionString = "DATABASE=" & DbName & ";SERVER=" & Server103IP & ";" _
                                 & "user id=YOUR_USER;password=YOUR_PASSWORD;port=" & Server103Port & ";charset=utf8;Allow Zero Datetime=True;Allow user variables=True;Pooling=false;"
                 conn.Open()
@@ -101,7 +101,7 @@ Public Class ClsMysql
     ''' </summary>
     Sub ConnectionTorvania()
         Try
-            If conn.State = 0 Then
+            If conn.State = ConnectionState.Closed Then
                 conn.ConnectionString = "DATABASE=story2010;SERVER=" & TorvaniaServerIP & ";" _
                         & "user id=YOUR_USER;password=YOUR_PASSWORD;port=3306;charset=utf8;Allow Zero Datetime=True;Allow user variables=True;"
             End If
