@@ -168,7 +168,7 @@ Public Class ClsMysql
 
             Return True
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message, 16, "WELVIREL li-Server Error")
+            MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "WELVIREL li-Server Error")
             Return False
         End Try
     End Function
@@ -183,7 +183,7 @@ Public Class ClsMysql
             dadapter.InsertCommand = cmdbld.GetInsertCommand
             dadapter.Update(myDset.Tables(0))
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message, 16, "WELVIREL li-Server Error")
+            MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "WELVIREL li-Server Error")
         End Try
 
     End Sub
