@@ -79,9 +79,7 @@ Module ModTot
     End Function
 
     Function MyDateToTint(inputtime As Date) As Double
-        Dim tempdate As Date
-        tempdate = CDate("1970-01-01 09:00:00")
-        MyDateToTint = CStr(inputtime.Ticks - tempdate.Ticks)
+        MyDateToTint = CStr(inputtime.Ticks - CDate("1970-01-01 09:00:00").Ticks)
         MyDateToTint /= 10000000
     End Function
 
