@@ -71,7 +71,7 @@ Module ModTot
     End Function
     Function MyTintToDate(inputtimestr As Double) As Date
         MyTintToDate = CDate("1970-01-01 09:00:00")
-        MyTintToDate = MyTintToDate.AddTicks(inputtimestr * 10000000)
+        MyTintToDate = MyTintToDate.AddTicks(inputtimestr * TimeSpan.TicksPerSecond)
     End Function
 
     Function MyTintToSectime(inputtimestr As Single) As String
@@ -80,7 +80,7 @@ Module ModTot
 
     Function MyDateToTint(inputtime As Date) As Double
         MyDateToTint = CStr(inputtime.Ticks - CDate("1970-01-01 09:00:00").Ticks)
-        MyDateToTint /= 10000000
+        MyDateToTint /= TimeSpan.TicksPerSecond
     End Function
 
     Public DT_VC_contents As New DataTable
