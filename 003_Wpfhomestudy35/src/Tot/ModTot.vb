@@ -71,7 +71,7 @@ Module ModTot
     End Function
     Function MyTintToDate(inputtimestr As Double) As Date
         MyTintToDate = CDate("1970-01-01 09:00:00")
-        MyTintToDate = MyTintToDate.AddTicks(inputtimestr * 10000000)
+        MyTintToDate = MyTintToDate.AddTicks(inputtimestr * TimeSpan.TicksPerSecond)
     End Function
 
     Function MyTintToSectime(inputtimestr As Single) As String
@@ -79,10 +79,8 @@ Module ModTot
     End Function
 
     Function MyDateToTint(inputtime As Date) As Double
-        Dim tempdate As Date
-        tempdate = CDate("1970-01-01 09:00:00")
-        MyDateToTint = CStr(inputtime.Ticks - tempdate.Ticks)
-        MyDateToTint /= 10000000
+        MyDateToTint = CStr(inputtime.Ticks - CDate("1970-01-01 09:00:00").Ticks)
+        MyDateToTint /= TimeSpan.TicksPerSecond
     End Function
 
     Public DT_VC_contents As New DataTable
