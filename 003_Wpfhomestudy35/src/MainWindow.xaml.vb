@@ -6,10 +6,8 @@ Imports System.Windows.Documents
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
-Imports wpfwebbrowser2
 Imports System.Windows.Media.Animation
 Imports MySql.Data.MySqlClient
-Imports FWordBoardp
 Imports Newtonsoft
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
