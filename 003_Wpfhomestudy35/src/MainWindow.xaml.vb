@@ -119,7 +119,6 @@ Class MainWindow
     End Sub
     Private Sub End_Test()
         If StateNow = enumnowmode.시험 Then
-            Dim s As New System.Windows.Media.Animation.Storyboard
             tbO.Text = "종료!"
             CType(FindResource("sb_O"), Storyboard).Begin()
             QCheckAll(QdbAll, False)
@@ -128,7 +127,6 @@ Class MainWindow
             Rank_Show()
             StateNow = enumnowmode.해석보기
         ElseIf StateNow = enumnowmode.단어풀이 Then
-            Dim s As New System.Windows.Media.Animation.Storyboard
             tbO.Text = "종료!"
             CType(FindResource("sb_O"), Storyboard).Begin()
 
@@ -228,8 +226,6 @@ Class MainWindow
             Dim oxb As New ucox
             oxb.Text = "Q." + DbNT(nowqdtr("Qnum"), "") + vbCrLf
             oxb.Value = Oxint
-            Dim ston As New Bold
-            ston.Inlines.Add("Q." + (nowidx + 1).ToString + vbCrLf)
             bn.Inlines.Add(oxb)
             For i = 0 To UBound(Arr)
                 Dim src As String = CW.GulFindOut(Arr(i), "=", ">")
@@ -253,9 +249,6 @@ Class MainWindow
             Dim oxb As New ucox
             oxb.Text = "Q." + DbNT(nowqdtr("Qnum"), "") + vbCrLf
             oxb.Value = Oxint
-            Dim ston As New Bold
-            ston.Inlines.Add("Q." + (nowidx + 1).ToString + vbCrLf)
-            ston.FontSize = BasicFontSize
             bn.Inlines.Add(oxb)
             bn.Inlines.Add(inTextAll)
             Fdref.Blocks.Add(bn)
@@ -561,7 +554,6 @@ Class MainWindow
         AnsTextBox.Focus()
     End Sub
     Private Sub inputTextBox_TextChange(sender As Object, e As TextChangedEventArgs)
-        Dim ip As TextBox = sender
     End Sub
     Private Sub inputTextBox_KeyDown(sender As Object, e As KeyEventArgs)
         If e.Key = Key.Enter Then
@@ -718,7 +710,6 @@ Class MainWindow
                         m_ucobjective.seletonum(Val(Sans))
                         m_ucobjective.OxValue = 1
                     End If
-                    Dim s As New System.Windows.Media.Animation.Storyboard
 
                     tbX.Text = "X"
                     tbO.Text = "O"
@@ -735,7 +726,6 @@ Class MainWindow
 
                         SetPoint(-1)
 
-                        Dim s As New System.Windows.Media.Animation.Storyboard
 
                         CType(FindResource("sb_X"), Storyboard).Begin()
                         If TotNowViewMode <> hwmode.quiz And TotNowViewMode <> hwmode.exam Then
@@ -1427,7 +1417,6 @@ Class MainWindow
 
     Private Sub lbbcmain_GotFocus(sender As Object, e As RoutedEventArgs) Handles lbbcmain.GotFocus
         lbbcmain.UpdateLayout()
-        Dim count As Integer = lbbcmain.Items.Count
 
 
     End Sub
