@@ -342,9 +342,9 @@ Class MainWindow
             UcQm.QMagicStr(ansarr)
         End If
         UcQm.TbExplain_Set(Expalin)
-        AddHandler UcQm.RaiseEv, AddressOf aaa
+        AddHandler UcQm.RaiseEv, AddressOf ucobjective_RaiseEv
     End Sub
-    Public Sub aaa()
+    Public Sub ucobjective_RaiseEv()
         CheckQ(m_ucobjective.var_StuInput)
     End Sub
     Private Sub ShowFlowD(ByVal inText_html As String, Optional imgTag As String = "", Optional ExplainTag As String = "", Optional Oxint As Integer = 0)
@@ -1261,9 +1261,9 @@ Class MainWindow
 
     Private Sub btAns_Click(sender As Object, e As RoutedEventArgs)
 
-        Dim cnt As Button = sender
+        Dim bt As Button = sender
 
-        Select Case (cnt.Content)
+        Select Case (bt.Content)
             Case "①"
                 CheckQ("1")
             Case "②"
@@ -1277,7 +1277,7 @@ Class MainWindow
             Case "5"
                 CheckQ("5")
             Case Else
-                CheckQ(cnt.Content)
+                CheckQ(bt.Content)
         End Select
     End Sub
 
@@ -1465,9 +1465,9 @@ Class MainWindow
 
                     If QdbAll_Dv.Count <> 0 Then
 
-                        Dim dd As DataRow = QdbAll_Dv(Qidx).Row
+                        Dim qdtr As DataRow = QdbAll_Dv(Qidx).Row
 
-                        Na.PlayOne(My.Application.Info.DirectoryPath + "\Data" + dd("snd"))
+                        Na.PlayOne(My.Application.Info.DirectoryPath + "\Data" + qdtr("snd"))
                         playcnt = 0
                     End If
                 End If
@@ -1572,12 +1572,12 @@ Class MainWindow
     End Sub
     Private Sub tbName_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles tbName.MouseUp
 
-        Dim ns1 As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName).Replace("'", "").Replace("\", "")
-        If ns1 <> "" And ns1 <> stuNicName Then
-            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", ns1, var_RealUsername)
+        Dim newNick As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName).Replace("'", "").Replace("\", "")
+        If newNick <> "" And newNick <> stuNicName Then
+            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", newNick, var_RealUsername)
             Dim rs As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "engcamp")
             If rs.OpenSql(sq, False) = True Then
-                stuNicName = ns1
+                stuNicName = newNick
                 tbName.Text = stuKorName + " " + stuNicName
             End If
             rs.close()
