@@ -20,8 +20,8 @@ Public Class Winkkambbak
     ''' The value is in whole seconds and is multiplied by 1000 for the timer. For example, 3 gives
     ''' 3000 ms.
     ''' </summary>
-    Dim nowinterval_mili As Integer = 2   '무작위 버전에서  사용하는 것이지만 일단 함께 여기서 선언 
-    Dim nowinterval_mili_kor As Integer = 2   '무작위 버전에서  사용하는 것이지만 일단 함께 여기서 선언 
+    Dim nowinterval_sec As Integer = 2   '무작위 버전에서  사용하는 것이지만 일단 함께 여기서 선언 
+    Dim nowinterval_sec_kor As Integer = 2   '무작위 버전에서  사용하는 것이지만 일단 함께 여기서 선언 
 
     Dim pna As New ClsNaudioPlayer
     Dim btplayon_bool As Boolean = True
@@ -124,8 +124,8 @@ Public Class Winkkambbak
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
         AddHandler NowDt.Tick, AddressOf dispatcherTimer_Tick
         AddHandler NowDt_kor.Tick, AddressOf dispatcherTimer_Tick_kor
-        NowDt.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_mili * 1000)
-        NowDt_kor.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_mili_kor * 1000)
+        NowDt.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_sec * 1000)
+        NowDt_kor.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_sec_kor * 1000)
     End Sub
 
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs)
@@ -143,9 +143,9 @@ Public Class Winkkambbak
         If tbsecstate IsNot Nothing Then
             tbsecstate.Text = Math.Round(sbinterval.Value, 1).ToString & "초"
             ' CInt uses banker's rounding, so 2.5 becomes 2 while the label shows 2.5.
-            nowinterval_mili = CInt(sbinterval.Value)
+            nowinterval_sec = CInt(sbinterval.Value)
 
-            NowDt.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_mili * 1000)
+            NowDt.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_sec * 1000)
         End If
     End Sub
 
@@ -174,9 +174,9 @@ Public Class Winkkambbak
     Private Sub sbintervalkor_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles sbintervalkor.ValueChanged
         If tbsecstate_kor IsNot Nothing Then
             tbsecstate_kor.Text = Math.Round(sbintervalkor.Value, 1).ToString & "초"
-            nowinterval_mili_kor = CInt(sbintervalkor.Value)
+            nowinterval_sec_kor = CInt(sbintervalkor.Value)
 
-            NowDt_kor.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_mili_kor * 1000)
+            NowDt_kor.Interval = New TimeSpan(0, 0, 0, 0, nowinterval_sec_kor * 1000)
         End If
     End Sub
 
