@@ -8,20 +8,20 @@ Public Class UCstudymasterline
     Dim dicline As Collection = New Collection
     Public Qidx As Integer '문제 번호
     Public per As Integer
-    Function OCnt() As Integer
-        Dim ucm As UCmaskbox
-        OCnt = 0
-        For k1 = 1 To dicline.Count
-            ucm = dicline.Item(k1)
-            OCnt = OCnt + ucm.AllWordCnt
-        Next
-    End Function
     Function AllCnt() As Integer
         Dim ucm As UCmaskbox
         AllCnt = 0
         For k1 = 1 To dicline.Count
             ucm = dicline.Item(k1)
-            AllCnt = AllCnt + ucm.OkWordCnt
+            AllCnt = AllCnt + ucm.AllWordCnt
+        Next
+    End Function
+    Function OCnt() As Integer
+        Dim ucm As UCmaskbox
+        OCnt = 0
+        For k1 = 1 To dicline.Count
+            ucm = dicline.Item(k1)
+            OCnt = OCnt + ucm.OkWordCnt
         Next
     End Function
     Function CheckNext() As Boolean
