@@ -52,7 +52,7 @@ Public Class UCstudymasterline
             Dim ucmask1 As UCmaskbox
             ucmask1 = dicline.Item(nowidx + 1 - 1)
             ucmask1.tbstuinput.Focus()
-            If keycode = 2 And ucmask1.tbstuinput.Text.Length > 0 Then
+            If keycode = Key.Back And ucmask1.tbstuinput.Text.Length > 0 Then
                 ucmask1.tbstuinput.Text = Mid(ucmask1.tbstuinput.Text, 1, ucmask1.tbstuinput.Text.Length - 1)
                 ucmask1.tbstuinput.Select(ucmask1.tbstuinput.Text.Length, 1)
             End If
