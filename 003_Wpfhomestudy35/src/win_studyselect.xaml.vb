@@ -29,11 +29,11 @@ Public Class Win_StudySelect
         ds.ReadXml(System.Xml.XmlReader.Create(sr, New System.Xml.XmlReaderSettings With {.DtdProcessing = System.Xml.DtdProcessing.Ignore, .XmlResolver = Nothing}))
 
         If ds.Tables.Count > 0 Then
-            Dim dtQtybl0 As DataTable = ds.Tables(0)
+            Dim dtSplan As DataTable = ds.Tables(0)
             Dim strBookname As String = ""
-            If dtQtybl0.Rows.Count > 0 Then
+            If dtSplan.Rows.Count > 0 Then
                 Dim dr, dr0 As DataRow
-                For Each dr In dtQtybl0.Rows
+                For Each dr In dtSplan.Rows
 
                     ' Rows missing any of these four fields are skipped; a null MMethod just
                     ' becomes "".
