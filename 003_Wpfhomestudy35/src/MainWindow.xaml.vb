@@ -349,7 +349,6 @@ Class MainWindow
     End Sub
     Private Sub ShowFlowD(ByVal inText_html As String, Optional imgTag As String = "", Optional ExplainTag As String = "", Optional Oxint As Integer = 0)
         Static ImgopenTag As String
-        Static qstrh As String
         inText_html = Replace(inText_html, "➀", Get_RoundNum(1))
         inText_html = Replace(inText_html, "➁", Get_RoundNum(2))
         inText_html = Replace(inText_html, "➂", Get_RoundNum(3))
@@ -495,7 +494,6 @@ Class MainWindow
         fdvMain.Document = Fd
         fdvMain.InvalidateVisual()
 
-        qstrh = inText_html
     End Sub
     Public Function Get_imageBt(ByVal btimg As BitmapImage, Optional Text As String = "") As Button
         Dim img As New Image
