@@ -6,10 +6,8 @@ Imports System.Windows.Documents
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
-Imports wpfwebbrowser2
 Imports System.Windows.Media.Animation
 Imports MySql.Data.MySqlClient
-Imports FWordBoardp
 Imports Newtonsoft
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
@@ -121,7 +119,6 @@ Class MainWindow
     End Sub
     Private Sub End_Test()
         If StateNow = enumnowmode.시험 Then
-            Dim s As New System.Windows.Media.Animation.Storyboard
             tbO.Text = "종료!"
             CType(FindResource("sb_O"), Storyboard).Begin()
             QCheckAll(QdbAll, False)
@@ -130,7 +127,6 @@ Class MainWindow
             Rank_Show()
             StateNow = enumnowmode.해석보기
         ElseIf StateNow = enumnowmode.단어풀이 Then
-            Dim s As New System.Windows.Media.Animation.Storyboard
             tbO.Text = "종료!"
             CType(FindResource("sb_O"), Storyboard).Begin()
 
@@ -230,8 +226,6 @@ Class MainWindow
             Dim oxb As New ucox
             oxb.Text = "Q." + DbNT(nowqdtr("Qnum"), "") + vbCrLf
             oxb.Value = Oxint
-            Dim ston As New Bold
-            ston.Inlines.Add("Q." + (nowidx + 1).ToString + vbCrLf)
             bn.Inlines.Add(oxb)
             For i = 0 To UBound(Arr)
                 Dim src As String = CW.GulFindOut(Arr(i), "=", ">")
@@ -255,9 +249,6 @@ Class MainWindow
             Dim oxb As New ucox
             oxb.Text = "Q." + DbNT(nowqdtr("Qnum"), "") + vbCrLf
             oxb.Value = Oxint
-            Dim ston As New Bold
-            ston.Inlines.Add("Q." + (nowidx + 1).ToString + vbCrLf)
-            ston.FontSize = BasicFontSize
             bn.Inlines.Add(oxb)
             bn.Inlines.Add(inTextAll)
             Fdref.Blocks.Add(bn)
@@ -351,14 +342,13 @@ Class MainWindow
             UcQm.QMagicStr(ansarr)
         End If
         UcQm.TbExplain_Set(Expalin)
-        AddHandler UcQm.RaiseEv, AddressOf aaa
+        AddHandler UcQm.RaiseEv, AddressOf ucobjective_RaiseEv
     End Sub
-    Public Sub aaa()
+    Public Sub ucobjective_RaiseEv()
         CheckQ(m_ucobjective.var_StuInput)
     End Sub
     Private Sub ShowFlowD(ByVal inText_html As String, Optional imgTag As String = "", Optional ExplainTag As String = "", Optional Oxint As Integer = 0)
         Static ImgopenTag As String
-        Static qstrh As String
         inText_html = Replace(inText_html, "➀", Get_RoundNum(1))
         inText_html = Replace(inText_html, "➁", Get_RoundNum(2))
         inText_html = Replace(inText_html, "➂", Get_RoundNum(3))
@@ -504,7 +494,6 @@ Class MainWindow
         fdvMain.Document = Fd
         fdvMain.InvalidateVisual()
 
-        qstrh = inText_html
     End Sub
     Public Function Get_imageBt(ByVal btimg As BitmapImage, Optional Text As String = "") As Button
         Dim img As New Image
@@ -563,7 +552,6 @@ Class MainWindow
         AnsTextBox.Focus()
     End Sub
     Private Sub inputTextBox_TextChange(sender As Object, e As TextChangedEventArgs)
-        Dim ip As TextBox = sender
     End Sub
     Private Sub inputTextBox_KeyDown(sender As Object, e As KeyEventArgs)
         If e.Key = Key.Enter Then
@@ -720,7 +708,6 @@ Class MainWindow
                         m_ucobjective.seletonum(Val(Sans))
                         m_ucobjective.OxValue = 1
                     End If
-                    Dim s As New System.Windows.Media.Animation.Storyboard
 
                     tbX.Text = "X"
                     tbO.Text = "O"
@@ -737,7 +724,6 @@ Class MainWindow
 
                         SetPoint(-1)
 
-                        Dim s As New System.Windows.Media.Animation.Storyboard
 
                         CType(FindResource("sb_X"), Storyboard).Begin()
                         If TotNowViewMode <> hwmode.quiz And TotNowViewMode <> hwmode.exam Then
@@ -1273,9 +1259,9 @@ Class MainWindow
 
     Private Sub btAns_Click(sender As Object, e As RoutedEventArgs)
 
-        Dim cnt As Button = sender
+        Dim bt As Button = sender
 
-        Select Case (cnt.Content)
+        Select Case (bt.Content)
             Case "①"
                 CheckQ("1")
             Case "②"
@@ -1289,7 +1275,7 @@ Class MainWindow
             Case "5"
                 CheckQ("5")
             Case Else
-                CheckQ(cnt.Content)
+                CheckQ(bt.Content)
         End Select
     End Sub
 
@@ -1429,7 +1415,6 @@ Class MainWindow
 
     Private Sub lbbcmain_GotFocus(sender As Object, e As RoutedEventArgs) Handles lbbcmain.GotFocus
         lbbcmain.UpdateLayout()
-        Dim count As Integer = lbbcmain.Items.Count
 
 
     End Sub
@@ -1478,9 +1463,9 @@ Class MainWindow
 
                     If QdbAll_Dv.Count <> 0 Then
 
-                        Dim dd As DataRow = QdbAll_Dv(Qidx).Row
+                        Dim qdtr As DataRow = QdbAll_Dv(Qidx).Row
 
-                        Na.PlayOne(My.Application.Info.DirectoryPath + "\Data" + dd("snd"))
+                        Na.PlayOne(My.Application.Info.DirectoryPath + "\Data" + qdtr("snd"))
                         playcnt = 0
                     End If
                 End If
@@ -1585,12 +1570,12 @@ Class MainWindow
     End Sub
     Private Sub tbName_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles tbName.MouseUp
 
-        Dim ns1 As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName).Replace("'", "").Replace("\", "")
-        If ns1 <> "" And ns1 <> stuNicName Then
-            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", ns1, var_RealUsername)
+        Dim newNick As String = InputBox("별명을 변경하시겠습니까?", "별명변경", stuNicName).Replace("'", "").Replace("\", "")
+        If newNick <> "" And newNick <> stuNicName Then
+            Dim sq As String = String.Format("Update user set nick = '{0}' where id  = '{1}'", newNick, var_RealUsername)
             Dim rs As New ClsPostRecordSet(ClsPostRecordSet.enum_Serveriplist.tot1, "engcamp")
             If rs.OpenSql(sq, False) = True Then
-                stuNicName = ns1
+                stuNicName = newNick
                 tbName.Text = stuKorName + " " + stuNicName
             End If
             rs.close()

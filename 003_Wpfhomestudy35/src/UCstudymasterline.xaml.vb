@@ -8,20 +8,20 @@ Public Class UCstudymasterline
     Dim dicline As Collection = New Collection
     Public Qidx As Integer '문제 번호
     Public per As Integer
-    Function OCnt() As Integer
-        Dim ucm As UCmaskbox
-        OCnt = 0
-        For k1 = 1 To dicline.Count
-            ucm = dicline.Item(k1)
-            OCnt = OCnt + ucm.AllWordCnt
-        Next
-    End Function
     Function AllCnt() As Integer
         Dim ucm As UCmaskbox
         AllCnt = 0
         For k1 = 1 To dicline.Count
             ucm = dicline.Item(k1)
-            AllCnt = AllCnt + ucm.OkWordCnt
+            AllCnt = AllCnt + ucm.AllWordCnt
+        Next
+    End Function
+    Function OCnt() As Integer
+        Dim ucm As UCmaskbox
+        OCnt = 0
+        For k1 = 1 To dicline.Count
+            ucm = dicline.Item(k1)
+            OCnt = OCnt + ucm.OkWordCnt
         Next
     End Function
     Function CheckNext() As Boolean
@@ -52,7 +52,7 @@ Public Class UCstudymasterline
             Dim ucmask1 As UCmaskbox
             ucmask1 = dicline.Item(nowidx + 1 - 1)
             ucmask1.tbstuinput.Focus()
-            If keycode = 2 And ucmask1.tbstuinput.Text.Length > 0 Then
+            If keycode = Key.Back And ucmask1.tbstuinput.Text.Length > 0 Then
                 ucmask1.tbstuinput.Text = Mid(ucmask1.tbstuinput.Text, 1, ucmask1.tbstuinput.Text.Length - 1)
                 ucmask1.tbstuinput.Select(ucmask1.tbstuinput.Text.Length, 1)
             End If
