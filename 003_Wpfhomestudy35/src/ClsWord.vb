@@ -99,7 +99,6 @@ Class ClsWord
     ''' </summary>
     Public Function FindGulNum(ByRef txt As String, ByRef Findword As String) As Integer
         '문자열에 들어있는 찾는 문자열의 수를 리턴
-        Dim i As Integer
         Dim temptxt As String
         FindGulNum = 0
 
@@ -348,7 +347,6 @@ Class ClsWord
         txt = Lvbcrlf(txt)
         Dim arr() As String
         Dim i
-        Dim ssss As String
         arr = Split(txt, "[")
         Dim Lrc_strdata
         Dim str_removetime
@@ -444,8 +442,6 @@ Class ClsWord
         FileOpen(1, strFileName, OpenMode.Input)
         Dim i As Integer
         Dim tmp As String
-        Dim tmp1 As String
-        Dim tmp2 As String
         Lrc_strdata = ""
 
 
@@ -581,12 +577,8 @@ Class ClsWord
     Public Function JamakToLRC(ByRef txt As String) As String
         On Error Resume Next
         Dim tmp As String
-        Dim tmp2 As String
         Dim tmp3 As String
-        Dim tmp4 As String
-        Dim tmp5 As String
         Dim i
-        Dim p
         JamakToLRC = ""
         Dim arr() As String
         arr = Split(txt, "[")
@@ -604,12 +596,8 @@ Class ClsWord
         '[01:50.30]길다 길다 해가 벌써 저物다 분홍치마 저고리  동무들과 강강술래 ~ 강강술래
         On Error Resume Next
         Dim tmp As String
-        Dim tmp2 As String
         Dim tmp3 As String
-        Dim tmp4 As String
-        Dim tmp5 As String
         Dim i
-        Dim p
         JamakToShortLRC = ""
         Dim arr() As String
         arr = Split(txt, "[")
@@ -794,7 +782,6 @@ Class ClsWord
 
     Public Function sectimeRaw(ByVal txt As String) As String
         '초를 포맷디 비교적 큰단위에서 작은단위의 포맷으로 변환 ㅣㅅㄴㅏ
-        Dim i As Integer
         sectimeRaw = ""
         txt = Val(txt)
         sectimeRaw = Format(Int(txt / (60 * 60 * 1000)), "0") & ":" & Format(Int((txt Mod (60 * 60 * 1000)) / 1000 / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "." & Right((Int(txt / 100)) Mod 60, 1)
@@ -808,7 +795,6 @@ Class ClsWord
     ''' </summary>
     Public Function sectime(ByVal txt As Object, Optional ByRef Short_Renamed As Boolean = False) As String
         '초를 포맷디 비교적 큰단위에서 작은단위의 포맷으로 변환
-        Dim i As Integer
         sectime = ""
         txt = Val(txt)
         If Short_Renamed = False Then sectime = "[" & Format(Int(txt / (60 * 60 * 1000)), "0") & ":" & Format(Int(((txt Mod (60 * 60 * 1000)) / 1000) / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "." & Right((Int(txt / 100)) Mod 60, 1) & "]"
