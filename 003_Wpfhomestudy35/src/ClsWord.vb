@@ -360,9 +360,7 @@ Class ClsWord
 
     Public Function WebTrim(ByRef txt As String) As String
         '문자열
-        Dim r As String
-        r = Replace(txt, "&", "%26")
-        WebTrim = r
+        WebTrim = Replace(txt, "&", "%26")
     End Function
 
 
@@ -547,9 +545,7 @@ Class ClsWord
                 End If
             Next
         Next
-        Dim Anser As String
-        Anser = Join(arr, gubun)
-        BubbleSort = Anser
+        BubbleSort = Join(arr, gubun)
     End Function
 
     ''' <summary>
@@ -720,8 +716,6 @@ Class ClsWord
             Next
             If ExceptExtension = "" Then
                 ExceptExtension = -1
-            Else
-                ExceptExtension = ExceptExtension
             End If
         End If
     End Function
