@@ -31,20 +31,20 @@ Class ClsWord
     '                Unsigned - required only for an unsigned integer != 0
     ' Output:        True if NumChar is valid; false otherwise
 
-    Public Function IsInteger(ByRef NumChar As String, Optional ByRef Unsigned_Renamed As Boolean = False) As Boolean
+    Public Function IsInteger(ByRef NumChar As String, Optional ByRef Unsigned As Boolean = False) As Boolean
 
         Dim V As Object
         Dim LowerLimit As Short
 
         LowerLimit = -32768
-        If Unsigned_Renamed Then
+        If Unsigned Then
             LowerLimit = 0
         End If
 
         IsInteger = False
 
         ' Any "." rejects the text, so "5.0" fails. The accepted range is that of Short, -32768 to
-        ' 32767, or 0 to 32767 when Unsigned_Renamed is True.
+        ' 32767, or 0 to 32767 when Unsigned is True.
         If IsNumeric(NumChar) And InStr(1, NumChar, ".") = 0 Then
             V = Val(NumChar)
             If LowerLimit <= V And V <= 32767 Then IsInteger = True
@@ -53,17 +53,17 @@ Class ClsWord
 
 
     ''' <summary>
-    ''' Late-bound COM, so the InternetExplorer.Application server must be registered. Setting wsh
+    ''' Late-bound COM, so the InternetExplorer.Application server must be registered. Setting browser
     ''' to Nothing only releases the reference.
     ''' </summary>
     Public Sub NewExplorer(ByVal URL As String)
 
-        Dim wsh As Object
-        wsh = CreateObject("InternetExplorer.Application")
+        Dim browser As Object
+        browser = CreateObject("InternetExplorer.Application")
 
-        wsh.Visible = True
-        wsh.Navigate(URL)
-        wsh = Nothing
+        browser.Visible = True
+        browser.Navigate(URL)
+        browser = Nothing
 
     End Sub
 
@@ -182,7 +182,7 @@ Class ClsWord
     ''' <summary>
     ''' br and p tags become CRLF, and &amp;nbsp; becomes a space, before stripping, so they survive
     ''' as text. The first scan decides whether the text starts outside a tag ("&lt;" seen before
-    ''' "&gt;") or inside one. willHide True means the current character is copied. Content from
+    ''' "&gt;") or inside one. willShow True means the current character is copied. Content from
     ''' "&lt;script" up to "&lt;/script" is never copied. "&gt;" itself is never copied, because the
     ''' copy check runs before "&gt;" turns copying back on.
     ''' </summary>
@@ -190,7 +190,7 @@ Class ClsWord
         '웹사이트 문자열에 있는 태그문자를 제거하다
         Dim i
         Dim lc As String
-        Dim willHide As Boolean
+        Dim willShow As Boolean
         Dim inEntity As Boolean
         Dim canWrite As Boolean
         If txt = "" Then
@@ -203,13 +203,13 @@ Class ClsWord
         lc = Replace(lc, "&nbsp;", " ")
         StripTag = ""
         canWrite = True
-        willHide = True
+        willShow = True
         For i = 1 To Len(lc)
             If Mid(lc, i, 1) = "<" Then
-                willHide = True
+                willShow = True
                 Exit For
             ElseIf Mid(lc, i, 1) = ">" Then
-                willHide = False
+                willShow = False
                 Exit For
             End If
         Next
@@ -225,27 +225,27 @@ Class ClsWord
                     canWrite = True
                 End If
 
-                willHide = False
+                willShow = False
                 inEntity = False
             End If
 
             If Mid(lc, i, 1) = "&" Then
-                If willHide And InStr(Mid(lc, i, 20), ";") > 0 Then
-                    willHide = False
+                If willShow And InStr(Mid(lc, i, 20), ";") > 0 Then
+                    willShow = False
                     inEntity = True
                 End If
             End If
 
-            If willHide And canWrite Then
+            If willShow And canWrite Then
                 StripTag = StripTag + Mid(lc, i, 1)
             End If
 
             If inEntity And Mid(lc, i, 1) = ";" Then
-                willHide = True
+                willShow = True
                 inEntity = False
             End If
             If Mid(lc, i, 1) = ">" Then
-                willHide = True
+                willShow = True
             End If
         Next
 
@@ -259,7 +259,7 @@ Class ClsWord
         'WEB상에서 복사해온 텍스트의 태그문자를 제거한다
         Dim i
         Dim lc As String
-        Dim willHide As Boolean
+        Dim willShow As Boolean
         Dim inEntity As Boolean
 
         lc = txt
@@ -267,30 +267,30 @@ Class ClsWord
         lc = Replace(lc, "<p>", vbCrLf)
 
         StripOldTag = ""
-        willHide = True
+        willShow = True
         For i = 1 To Len(lc)
             If Mid(lc, i, 1) = "<" Then
-                willHide = False
+                willShow = False
                 inEntity = False
             End If
 
             If Mid(lc, i, 1) = "&" Then
-                If willHide And InStr(Mid(lc, i, 20), ";") > 0 Then
-                    willHide = False
+                If willShow And InStr(Mid(lc, i, 20), ";") > 0 Then
+                    willShow = False
                     inEntity = True
                 End If
             End If
 
-            If willHide Then
+            If willShow Then
                 StripOldTag = StripOldTag + Mid(lc, i, 1)
             End If
 
             If inEntity And Mid(lc, i, 1) = ";" Then
-                willHide = True
+                willShow = True
                 inEntity = False
             End If
             If Mid(lc, i, 1) = ">" Then
-                willHide = True
+                willShow = True
             End If
         Next
 
@@ -366,12 +366,12 @@ Class ClsWord
 
     Public Function BraceTrim(ByRef txt As String) As String
         '문자열에서 괄호문자를 제거한다
-        Dim aaa As String
-        aaa = Replace(txt, "(", "")
-        aaa = Replace(aaa, ")", "")
-        aaa = Replace(aaa, "[", "")
-        aaa = Replace(aaa, "]", "")
-        BraceTrim = aaa
+        Dim trimmed As String
+        trimmed = Replace(txt, "(", "")
+        trimmed = Replace(trimmed, ")", "")
+        trimmed = Replace(trimmed, "[", "")
+        trimmed = Replace(trimmed, "]", "")
+        BraceTrim = trimmed
     End Function
 
     ''' <summary>
@@ -451,7 +451,7 @@ Class ClsWord
         FileClose(1)
         Dim tmparr() As String
         Dim tmparr2() As String
-        Dim tmptime As String
+        Dim lyricText As String
         Lrc_strdata = linetrim(Lrc_strdata)
         tmparr = Split(Lrc_strdata, vbCrLf)
         ' Each LRC line becomes "[stamp]", a CRLF, then the text. A line with several stamps, like
@@ -461,13 +461,13 @@ Class ClsWord
         For i = 0 To UBound(tmparr)
             Erase tmparr2
             tmparr2 = Split(tmparr(i), "]")
-            tmptime = tmparr2(UBound(tmparr2))
+            lyricText = tmparr2(UBound(tmparr2))
             tmp = ""
             For p = 0 To UBound(tmparr2) - 1
                 If UBound(tmparr2) > 1 Then
-                    tmp = tmp & TimeStandard(tmparr2(p)) & vbCrLf & tmptime & vbCrLf
+                    tmp = tmp & TimeStandard(tmparr2(p)) & vbCrLf & lyricText & vbCrLf
                 Else
-                    tmp = TimeStandard(tmparr2(0)) & vbCrLf & tmptime
+                    tmp = TimeStandard(tmparr2(0)) & vbCrLf & lyricText
                     If InStr(tmp, "[ar:") > 0 Then
                         tmp = ""
                     ElseIf InStr(tmp, "[ti:") > 0 Then
@@ -782,17 +782,17 @@ Class ClsWord
     End Function
 
     ''' <summary>
-    ''' Milliseconds to "[h:mm:ss.x]", or "[mm:ss]" when Short_Renamed is True. Example 110300 gives
+    ''' Milliseconds to "[h:mm:ss.x]", or "[mm:ss]" when ShortForm is True. Example 110300 gives
     ''' "[0:01:50.3]". The minutes are Int(110.3 / 60) = 1. The seconds are Int(110.3) Mod 60 = 50.
     ''' For the tenths, 1103 Mod 60 is 23, and its last digit 3 is the tenths digit because 60 is a
     ''' multiple of 10. Hours are neither padded nor capped.
     ''' </summary>
-    Public Function sectime(ByVal txt As Object, Optional ByRef Short_Renamed As Boolean = False) As String
+    Public Function sectime(ByVal txt As Object, Optional ByRef ShortForm As Boolean = False) As String
         '초를 포맷디 비교적 큰단위에서 작은단위의 포맷으로 변환
         sectime = ""
         txt = Val(txt)
-        If Short_Renamed = False Then sectime = "[" & Format(Int(txt / (60 * 60 * 1000)), "0") & ":" & Format(Int(((txt Mod (60 * 60 * 1000)) / 1000) / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "." & Right((Int(txt / 100)) Mod 60, 1) & "]"
-        If Short_Renamed = True Then sectime = "[" & Format(Int(((txt Mod (60 * 60 * 1000)) / 1000) / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "]"
+        If ShortForm = False Then sectime = "[" & Format(Int(txt / (60 * 60 * 1000)), "0") & ":" & Format(Int(((txt Mod (60 * 60 * 1000)) / 1000) / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "." & Right((Int(txt / 100)) Mod 60, 1) & "]"
+        If ShortForm = True Then sectime = "[" & Format(Int(((txt Mod (60 * 60 * 1000)) / 1000) / 60), "00") & ":" & Format((Int(txt / 1000)) Mod 60, "00") & "]"
     End Function
 
     ''' <summary>
@@ -909,14 +909,14 @@ Class ClsWord
     End Function
     Public Function WordLineSort(ByRef txt As String, ByRef MAXchar As Object) As String
         Dim i As Integer
-        Dim Counter As String = ""
+        Dim lineText As String = ""
         Dim sortedArr() As String
 
         sortedArr = Split(txt, " ")
         WordLineSort = ""
         For i = 0 To UBound(sortedArr)
-            If Len(Counter) < MAXchar And InStr(sortedArr(i), vbCrLf) <= 0 Then
-                Counter = Counter & sortedArr(i)
+            If Len(lineText) < MAXchar And InStr(sortedArr(i), vbCrLf) <= 0 Then
+                lineText = lineText & sortedArr(i)
                 WordLineSort = WordLineSort & " " & sortedArr(i)
             Else
                 If InStr(sortedArr(i), vbCrLf) > 0 Then
@@ -924,7 +924,7 @@ Class ClsWord
                 Else
                     WordLineSort = WordLineSort & vbCrLf & sortedArr(i)
                 End If
-                Counter = sortedArr(i)
+                lineText = sortedArr(i)
             End If
         Next
     End Function
@@ -1036,10 +1036,10 @@ Class ClsWord
     ''' </summary>
     Private Function Ret(ByRef tmpStr As String, ByRef MAX_SIZE As Integer) As String
 
-        Dim Start_Renamed As Short = MAX_SIZE / 2
+        Dim startLen As Short = MAX_SIZE / 2
         Dim i As Short
 
-        For i = Start_Renamed To MAX_SIZE
+        For i = startLen To MAX_SIZE
             If hlen(Left(tmpStr, i)) > MAX_SIZE Then
                 Exit For
             End If
