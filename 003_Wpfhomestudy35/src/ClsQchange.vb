@@ -42,13 +42,13 @@ Public Class ClsQchange
             End If
             Exit Sub
         End If
-        Dim Cal As Integer = 0
+        Dim wordIndex As Integer = 0
 
 
-        Dim Crect As String
+        Dim correctWord As String
         For I As Integer = 0 To DV.Count - 1
             Dim C As Data.DataRow = DV(I).Row
-            Crect = C("Que")
+            correctWord = C("Que")
             If OnlySoundplay Then
                 C("Que") = "{!!" & C("Que") & vbCrLf
 
@@ -60,12 +60,12 @@ Public Class ClsQchange
             Dim nstr As String = ""
             For J As Integer = 0 To 3
                 If Randomlist.Count > 0 Then
-                    If Cal >= Randomlist.Count Then Cal = 0
-                    If Randomlist.Values(Cal) = Crect Then
+                    If wordIndex >= Randomlist.Count Then wordIndex = 0
+                    If Randomlist.Values(wordIndex) = correctWord Then
                     Else
-                        nstr = nstr & "{" & Randomlist.Values(Cal) & vbCrLf
+                        nstr = nstr & "{" & Randomlist.Values(wordIndex) & vbCrLf
                     End If
-                    Cal = Cal + 1
+                    wordIndex = wordIndex + 1
                 End If
             Next
             C("Que") = C("Que") & vbCrLf & nstr

@@ -100,7 +100,7 @@ Public Class ClsQdata
             If DbNT(SourceDt.Rows(R)("Que"), "") = "" Then SourceDt.Rows.RemoveAt(R)
         Next
 
-        Dim mm As New ClsQchange
+        Dim qchange As New ClsQchange
         Dim SDt As DataTable = SourceDt.Copy
         Dim SDtR As DataTable = SourceDt.Copy
 
@@ -115,8 +115,8 @@ Public Class ClsQdata
         Dim Mdt1 As DataTable = SDtR.Copy
         Dim Mdt2 As DataTable = SDtR.Copy
 
-        mm.QwordToQobject_ForWord(SDt, False)
-        mm.QwordToQobject_ForWord(SDtR, False)
+        qchange.QwordToQobject_ForWord(SDt, False)
+        qchange.QwordToQobject_ForWord(SDtR, False)
 
         ' The same idx is added several times, so any key or uniqueness would reject the drill
         ' rows.
