@@ -159,9 +159,9 @@ Public Class Clsnvv
             httpWReqest.Method = "POST"
 
             Using streamWriter As New StreamWriter(httpWReqest.GetRequestStream())
-                Dim rline As String
+                Dim requestJson As String
                 If Engnspeaker Then
-                    rline =
+                    requestJson =
                         "{
                           ""input"":{
                             ""text"":""<REPLACE_TEXT>""
@@ -178,7 +178,7 @@ Public Class Clsnvv
                           }
                         }"
                 Else
-                    rline =
+                    requestJson =
                        "{
                           ""input"":{
                             ""text"":""<REPLACE_TEXT>""
@@ -195,17 +195,17 @@ Public Class Clsnvv
                           }
                         }"
                 End If
-                rline = rline.Replace("""<REPLACE_TEXT>""", JsonConvert.ToString(ttssourcetext))
+                requestJson = requestJson.Replace("""<REPLACE_TEXT>""", JsonConvert.ToString(ttssourcetext))
 
-                streamWriter.Write(rline)
+                streamWriter.Write(requestJson)
                 streamWriter.Flush()
             End Using
 
             Dim httpResponse = DirectCast(httpWReqest.GetResponse(), HttpWebResponse)
 
             Using streamReader = New StreamReader(httpResponse.GetResponseStream())
-                Dim rresul As GetContent = JsonConvert.DeserializeObject(Of GetContent)(streamReader.ReadToEnd())
-                Dim rByte = Convert.FromBase64String(rresul.audioContent)
+                Dim ttsResult As GetContent = JsonConvert.DeserializeObject(Of GetContent)(streamReader.ReadToEnd())
+                Dim rByte = Convert.FromBase64String(ttsResult.audioContent)
 
                 If rByte.Length > 0 Then
                     IO.File.WriteAllBytes(SaveFile, rByte)
