@@ -167,7 +167,6 @@ Friend Class FileClass
         Dim File As Object
         Dim Dummy As Byte
         Dim Length As Double
-        Dim FileNumber As Object
 
         Dim hFile As Integer
         Dim ByteOffset As Integer
@@ -288,7 +287,6 @@ Friend Class FileClass
         ' Turns a media file name into dash-separated parts. With the default gubun, "1집 01 -
         ' Title.MP3" becomes "01-Title-MP3", because the extension dot also turns into a
         ' separator. txt is ByRef, so the caller's string is changed by the first steps.
-        Dim ch, Result As String
         Dim I As Integer
 
         ' 제목부분은 숨긴다....
@@ -301,8 +299,7 @@ Friend Class FileClass
         ' the later Replace calls turn dashes next to spaces into gubun.
         If gubun = "" Then gubun = "-"
 
-        Dim SilDatelen, j As Integer
-        Dim SilDatestr As String
+        Dim j As Integer
 
         Dim ReStr As String
         Dim ChageFirst As String
@@ -311,7 +308,6 @@ Friend Class FileClass
         For j = 20 To 1 Step -1 ' 1~20 지자ㅣ
             If InStr(txt, j & "집") Then
                 txt = Replace(txt, j & "집", "")
-                SilDatestr = j & "집"
             End If
         Next
 
@@ -411,7 +407,7 @@ Friend Class FileClass
         ' Lists the full paths of the files, then of the direct subfolders (no recursion),
         ' each followed by a null character. This is the null-separated form SHFileOperation
         ' reads in pFrom, but the list ends with a single null.
-        Dim dirs, rets, subdir, dirfile As Object
+        Dim dirs, subdir, dirfile As Object
         Dim Allfilelist As String
         Dim Fso, fld As Object
 
@@ -609,7 +605,6 @@ NoFile:
     ''' SW_SHOWNORMAL.
     ''' </summary>
     Public Sub RunShellExecute(ByRef sFile As Object)
-        Dim ret As Integer
         Dim hWnd As Integer
         Dim RC As Integer
         Dim m_Vstring As String
@@ -844,7 +839,6 @@ NoDelete:
         Fso = CreateObject("scripting.filesystemobject")
         Folder = Fso.GetFolder(FolderName)
         FileCollection = Folder.files
-        Dim searchstr, tempstr As String
 
         For Each file In FileCollection
             DoEvent()
@@ -916,8 +910,6 @@ NoMakeDir:
     End Sub
 
     Public Sub CloseAllFiles()
-        Dim F As Short
-
         On Error Resume Next
         ' Reset closes every file opened with FileOpen anywhere in the program, not only those
         ' opened by this class.
@@ -930,7 +922,6 @@ NoMakeDir:
     Public Sub TxtSave(ByRef strFileName As String, ByRef txt As String)
         Dim objFSO As Object
 
-        Dim objFile As Object
         Dim objTS As Object
         Try
             ' An empty txt leaves any existing file untouched.
@@ -1119,7 +1110,7 @@ BadFolder:
         Mode = CType(&HAC00, VariantType)
 
         Dim HanenOk As String
-        Dim HanchOs, Han10, Han28, HanBa As String
+        Dim HanchOs, Han10, Han28 As String
         Dim ChHanii As String
         Dim Eng As String
         Dim To20 As String
@@ -1127,7 +1118,6 @@ BadFolder:
         '''초성
         HanenOk = ""
         HanchOs = ""
-        HanBa = ""
         ChHanii = ""
         ' Han10, Han28 and To20 follow the Unicode order of initials, medials and finals. The
         ' syllable arithmetic depends on every position, so none of these strings may be
@@ -1342,15 +1332,6 @@ BadFolder:
 
         '모음전까지 앞에있는거...........
         Dim tempUni As String
-        Dim temp1 As String
-        Dim usebackspaceCheck As String ''두개
-        Dim use3backspaceCheck As String ''두개 다음이 모음일때
-        Dim usebackspace21AcheckChar As String
-        Dim use8Check As String
-        Dim usepicCheck As String
-        Dim useACchar As VariantType
-        Dim useBACompChar As VariantType
-        Dim use20AcheckChar As VariantType
         Dim Del, DelMod, DelB As VariantType
         '모음전 한번에 해결하기 힘들어 중간에 있는것 먼저해결.
         '뺀음으로서 앞쪽에 '+' '-'기호 붙는것 방지.....
@@ -1385,8 +1366,6 @@ BadFolder:
                         ' next syllable.
                         If InStr(Han10, Mid(HanchOs, i + 3, 1)) > 0 Then
                             tempUni = tempUni & Mid(HanchOs, i, 1)
-                            Dim Listtest As String
-                            Listtest = Mid(HanchOs, i + 1, 2)
 
                             Select Case (Mid(HanchOs, i + 1, 2))
                                 Case "ㄱㅅ"
@@ -1515,7 +1494,6 @@ BadFolder:
     Public Function ColGetNotUsedidx(ByRef Col As Collection, subidxnotuse As Integer, ByRef arrtemp() As Byte, Optional ByVal CheckFull As Boolean = False, Optional sp As Integer = 1, Optional ep As Integer = 1, Optional ByVal sequence As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         If Col.Count <= 0 Then
             tempidx = 1 ' 1 Or 0?
@@ -1527,9 +1505,6 @@ BadFolder:
         If ep = 1 Then
             ep = itemcount
         End If
-
-        Dim temp As Integer
-        temp = 1
 
         tempidx = 1
 
@@ -1579,7 +1554,6 @@ BadFolder:
     Public Function LVGetNotUsedidx(ByRef LV As System.Windows.Forms.ListView, subidx As Integer, ByRef arrtemp() As Integer, Optional ByVal CheckFull As Boolean = False, Optional sp As Integer = 0, Optional ep As Integer = 0, Optional ByVal sequence As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         If LV.Items.Count <= 0 Then
             tempidx = 0 ' 1 Or 0?
@@ -1592,11 +1566,6 @@ BadFolder:
         If ep = 0 Then
             ep = itemcount - 1
         End If
-
-        Dim temp As Integer
-        temp = 0
-        Dim lvitem As System.Windows.Forms.ListViewItem
-        lvitem = New System.Windows.Forms.ListViewItem
 
         tempidx = 0
 
@@ -1727,11 +1696,9 @@ BadFolder:
     Public Function LVGetNotUsedidxS(LV As System.Windows.Forms.ListView, subidx As Integer, ByRef arrtemp() As Byte, Optional ByVal CheckFull As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         Dim itemcount As Integer
         Dim filledcount As Integer
-        Dim lvitem As System.Windows.Forms.ListViewItem
 
         If LV.Items.Count <= 0 Then
             tempidx = 0 ' 1 Or 0?
@@ -1740,7 +1707,6 @@ BadFolder:
 
         itemcount = LV.Items.Count
         filledcount = 0
-        lvitem = New System.Windows.Forms.ListViewItem
 
         For I = 0 To LV.Items.Count - 1
             ' Byte slots are compared with the string "1" through numeric conversion.
@@ -1764,7 +1730,6 @@ BadFolder:
             I = 0
             Randomize(Now.Second)
             I = Int((LV.Items.Count - 1) * Rnd())
-            lvitem = LV.Items(I)
             LVGetNotUsedidxS = I
 
             If arrtemp(I) = 0 Then
