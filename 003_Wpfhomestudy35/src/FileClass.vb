@@ -169,7 +169,6 @@ Friend Class FileClass
         Dim Length As Double
 
         Dim hFile As Integer
-        Dim ByteOffset As Integer
 
         If FileReal(strFileName) = False Then Exit Sub
         If Filelen_Renamed(strFileName) = 0 Then Exit Sub
@@ -204,7 +203,7 @@ Friend Class FileClass
         If hFile <> -1 Then
             ' Moving the pointer to Length and then calling SetEndOfFile cuts the file at that
             ' point.
-            ByteOffset = SetFilePointer(hFile, Length, 0, FILE_BEGIN)
+            Call SetFilePointer(hFile, Length, 0, FILE_BEGIN)
             Call SetEndOfFile(hFile)
             Call CloseHandle(hFile)
         End If
@@ -274,10 +273,7 @@ Friend Class FileClass
         ' Either a folder or a file may be renamed; if neither exists, nothing happens.
         If PathExists(OldFullName) = False And FileReal(OldFullName) = False Then Exit Sub
 
-        Dim PathName As String
-        PathName = OldFullName
-
-        Rename(PathName, CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed)
+        Rename(OldFullName, CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed)
 
     End Sub
 
@@ -346,8 +342,7 @@ Friend Class FileClass
         ReStr = Replace(ReStr, "- ", gubun) ' - - 를 공백으로
 
         '빈칸 제거...........
-        Dim tempw As String = "--"
-        ReStr = Word_Trim(ReStr, tempw, gubun) ' - - 를 공백으로
+        ReStr = Word_Trim(ReStr, "--", gubun) ' - - 를 공백으로
         ReStr = Trim(ReStr)
 
         '=============================================================================================
@@ -606,7 +601,6 @@ NoFile:
     ''' </summary>
     Public Sub RunShellExecute(ByRef sFile As Object)
         Dim hWnd As Integer
-        Dim RC As Integer
         Dim m_Vstring As String
         Dim m_Nstring As String
 
@@ -614,7 +608,7 @@ NoFile:
         m_Vstring = "Open"
         m_Nstring = sFile
 
-        RC = ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, 1)
+        Call ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, 1)
 
     End Sub
 
@@ -1107,7 +1101,7 @@ BadFolder:
         Dim Mode As Integer
         ' 0xAC00 (44032) is the code of 가, the first precomposed Hangul syllable; every
         ' syllable is an offset from it.
-        Mode = CType(&HAC00, VariantType)
+        Mode = &HAC00
 
         Dim HanenOk As String
         Dim HanchOs, Han10, Han28 As String
