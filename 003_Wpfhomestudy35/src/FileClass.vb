@@ -608,7 +608,7 @@ NoFile:
         m_Vstring = "Open"
         m_Nstring = sFile
 
-        Call ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, 1)
+        Call ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, SW_SHOWNORMAL)
 
     End Sub
 
