@@ -1098,28 +1098,28 @@ BadFolder:
         ' "dkssud" into "안녕". The first pass maps keys to jamo, and the second pass joins the
         ' jamo into syllables.
         Dim i As Integer
-        Dim Mode As Integer
+        Dim SyllableBase As Integer
         ' 0xAC00 (44032) is the code of 가, the first precomposed Hangul syllable; every
         ' syllable is an offset from it.
-        Mode = &HAC00
+        SyllableBase = &HAC00
 
         Dim HanenOk As String
-        Dim HanchOs, Han10, Han28 As String
+        Dim HanchOs, Initials, Medials As String
         Dim ChHanii As String
         Dim Eng As String
-        Dim To20 As String
+        Dim Finals As String
 
         '''초성
         HanenOk = ""
         HanchOs = ""
         ChHanii = ""
-        ' Han10, Han28 and To20 follow the Unicode order of initials, medials and finals. The
+        ' Initials, Medials and Finals follow the Unicode order of their jamo. The
         ' syllable arithmetic depends on every position, so none of these strings may be
         ' reordered or shortened.
-        Han10 = "ㄱㄲㄴㄷㄸㄹㅁㅂㅃㅅㅆㅇㅈㅉㅊㅋㅌㅍㅎ"
+        Initials = "ㄱㄲㄴㄷㄸㄹㅁㅂㅃㅅㅆㅇㅈㅉㅊㅋㅌㅍㅎ"
 
         '''중성
-        Han28 = "ㅏㅐㅑㅒㅓㅔㅕㅖㅗㅘㅙㅚㅛㅜㅝㅞㅟㅠㅡㅢㅣ"
+        Medials = "ㅏㅐㅑㅒㅓㅔㅕㅖㅗㅘㅙㅚㅛㅜㅝㅞㅟㅠㅡㅢㅣ"
 
         Eng = "koiojpuPhhkhohlynnpnPnlbmmll"
 
@@ -1128,7 +1128,7 @@ BadFolder:
         '21 - 0 / 1 * 21 = 0
         '22 - 0 (22 - 1) = 0
         'U11B0 = 19
-        To20 = " ㄱㄲㄳㄴㄵㄶㄷㄹㄺㄻㄼㄽㄾㄿㅀㅁㅂㅄㅅㅆㅇㅈㅊㅋㅌㅍㅎ"
+        Finals = " ㄱㄲㄳㄴㄵㄶㄷㄹㄺㄻㄼㄽㄾㄿㅀㅁㅂㅄㅅㅆㅇㅈㅊㅋㅌㅍㅎ"
 
         Dim tempchar As String
         For i = 1 To Len(intxt)
@@ -1326,7 +1326,7 @@ BadFolder:
 
         '모음전까지 앞에있는거...........
         Dim tempUni As String
-        Dim Del, DelMod, DelB As VariantType
+        Dim InitialIdx, MedialIdx, FinalIdx As VariantType
         '모음전 한번에 해결하기 힘들어 중간에 있는것 먼저해결.
         '뺀음으로서 앞쪽에 '+' '-'기호 붙는것 방지.....
         Dim t As Integer = Len(HanchOs)
@@ -1334,7 +1334,7 @@ BadFolder:
         ' Vowels before the first consonant cannot start a syllable. They are collected into
         ' HanenOk, cut from HanchOs, and put back in front of the result as bare jamo.
         For i = 1 To t
-            If InStr(Han28, Mid(HanchOs, i, 1)) > 0 Then
+            If InStr(Medials, Mid(HanchOs, i, 1)) > 0 Then
                 HanenOk = HanenOk & Mid(HanchOs, i, 1)
             Else
                 HanchOs = Mid(HanchOs, i)
@@ -1351,14 +1351,14 @@ BadFolder:
             ' consonant becomes the final only when the character after it is not a vowel. So
             ' in ㅇㅏㄴㄴㅕ the first ㄴ closes 안 and the second starts 녀.
             For i = 1 To Len(HanchOs)
-                If InStr(Han28, Mid(HanchOs, i, 1)) > 0 Then
-                    If InStr(To20, Mid(HanchOs, i + 1, 1)) > 0 And (InStr(Han10, Mid(HanchOs, i + 2, 1)) > 0 Or
+                If InStr(Medials, Mid(HanchOs, i, 1)) > 0 Then
+                    If InStr(Finals, Mid(HanchOs, i + 1, 1)) > 0 And (InStr(Initials, Mid(HanchOs, i + 2, 1)) > 0 Or
                   Trim(Mid(HanchOs, i + 2, 1)) = "" Or CheckHan(Trim(Mid(HanchOs, i + 2, 1))) = False) Then
                         ' With a consonant also at the third place after the vowel, the two
                         ' consonants may form a double final such as ㄺ, and both are consumed.
                         ' Otherwise only the first becomes the final and the second starts the
                         ' next syllable.
-                        If InStr(Han10, Mid(HanchOs, i + 3, 1)) > 0 Then
+                        If InStr(Initials, Mid(HanchOs, i + 3, 1)) > 0 Then
                             tempUni = tempUni & Mid(HanchOs, i, 1)
 
                             Select Case (Mid(HanchOs, i + 1, 2))
@@ -1407,23 +1407,23 @@ BadFolder:
                         tempUni = tempUni & Mid(HanchOs, i, 1)
                     End If
 
-                    ' Each part becomes its index in its own list: Han10 for the initial (0 to
-                    ' 18), Han28 for the medial (0 to 20) and To20 for the final (0 to 27,
+                    ' Each part becomes its index in its own list: Initials for the initial (0 to
+                    ' 18), Medials for the medial (0 to 20) and Finals for the final (0 to 27,
                     ' where the leading space counts as 0, no final). A part that is not found
                     ' is set to Nothing, which counts as 0 in the sum.
-                    Del = InStr(Han10, Mid(tempUni, 1, 1)) - 1
-                    If (Del < 0) Then
-                        Del = Nothing
+                    InitialIdx = InStr(Initials, Mid(tempUni, 1, 1)) - 1
+                    If (InitialIdx < 0) Then
+                        InitialIdx = Nothing
                     End If
 
-                    DelMod = InStr(Han28, Mid(tempUni, 2, 1)) - 1
+                    MedialIdx = InStr(Medials, Mid(tempUni, 2, 1)) - 1
 
-                    If (DelMod < 0) Then
-                        DelMod = Nothing
+                    If (MedialIdx < 0) Then
+                        MedialIdx = Nothing
                     End If
 
-                    DelB = InStr(To20, Mid(tempUni, 3, 1)) - 1
-                    If DelB < 0 Then DelB = Nothing
+                    FinalIdx = InStr(Finals, Mid(tempUni, 3, 1)) - 1
+                    If FinalIdx < 0 Then FinalIdx = Nothing
 
 
                     ' When the final slot holds a space, the space was used up as "no final",
@@ -1435,10 +1435,10 @@ BadFolder:
                         ' × 28 + final, where 588 = 21 medials × 28 finals. For example, "gks"
                         ' gives ㅎ = 18, ㅏ = 0 and ㄴ = 4, so 44032 + 10584 + 0 + 4 = 54620,
                         ' which is U+D55C, 한.
-                        EngToHanTo = EngToHanTo & ChrW(Mode + (Del * 588) + (DelMod * 28) + (DelB)) & " "
+                        EngToHanTo = EngToHanTo & ChrW(SyllableBase + (InitialIdx * 588) + (MedialIdx * 28) + (FinalIdx)) & " "
 
                     Else
-                        EngToHanTo = EngToHanTo & ChrW(Mode + (Del * 588) + (DelMod * 28) + (DelB))
+                        EngToHanTo = EngToHanTo & ChrW(SyllableBase + (InitialIdx * 588) + (MedialIdx * 28) + (FinalIdx))
                     End If
                     tempUni = ""
                 Else
