@@ -244,36 +244,36 @@ Friend Class FileClass
     ''' never overwritten; empty names do nothing. Errors from Rename, such as a missing source,
     ''' reach the caller.
     ''' </summary>
-    Public Sub ReName_Renamed(ByRef OldName As String, ByRef ReName_Renamed As String)
+    Public Sub ReName_Renamed(ByRef OldName As String, ByRef NewName As String)
 
 
-        If OldName = "" Or ReName_Renamed = "" Then
+        If OldName = "" Or NewName = "" Then
             Exit Sub
         End If
 
-        If FileReal(ReName_Renamed) = True Then
+        If FileReal(NewName) = True Then
             Exit Sub
         End If
 
-        Rename(OldName, ReName_Renamed)
+        Rename(OldName, NewName)
 
     End Sub
 
     ''' <summary>
-    ''' ReName_Renamed is joined to CW.OnlyFolderName(OldFullName) with a backslash, so it
+    ''' NewName is joined to CW.OnlyFolderName(OldFullName) with a backslash, so it
     ''' should be a name without a folder part.
     ''' </summary>
-    Public Sub ReName_Filename(ByRef OldFullName As String, ByRef ReName_Renamed As String)
+    Public Sub ReName_Filename(ByRef OldFullName As String, ByRef NewName As String)
 
-        If OldFullName = "" Or ReName_Renamed = "" Then Exit Sub
+        If OldFullName = "" Or NewName = "" Then Exit Sub
 
 
-        If FileReal(CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed) = True Then Exit Sub
+        If FileReal(CW.OnlyFolderName(OldFullName) & "\" & NewName) = True Then Exit Sub
 
         ' Either a folder or a file may be renamed; if neither exists, nothing happens.
         If PathExists(OldFullName) = False And FileReal(OldFullName) = False Then Exit Sub
 
-        Rename(OldFullName, CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed)
+        Rename(OldFullName, CW.OnlyFolderName(OldFullName) & "\" & NewName)
 
     End Sub
 
