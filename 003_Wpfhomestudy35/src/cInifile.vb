@@ -2,9 +2,9 @@ Imports IniFileVbTest
 Class cInifile
 
     Function ReadValue(ByVal IniFile As String, ByRef Section As String, ByRef Key As String,
-                    Optional ByRef Default_Renamed As String = "") As String
-        ' If file does not exist, return the value specified in default_. 
-        ReadValue = Default_Renamed
+                    Optional ByRef DefaultValue As String = "") As String
+        ' If file does not exist, return the value specified in DefaultValue. 
+        ReadValue = DefaultValue
         If FC.FileReal(IniFile) = True Then
 
             ' If file exists, load it 
@@ -14,8 +14,8 @@ Class cInifile
             ' Find entry value based on given section & key 
             ReadValue = ini.GetKeyValue(Section, Key)
 
-            ' If value is not found, return the value specified by default_ 
-            If ReadValue = "" Then ReadValue = Default_Renamed
+            ' If value is not found, return the value specified by DefaultValue 
+            If ReadValue = "" Then ReadValue = DefaultValue
         End If
 
     End Function
