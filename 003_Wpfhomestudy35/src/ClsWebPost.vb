@@ -20,7 +20,6 @@ Public Class ClsWebPost
 
     End Sub
     Public Function GetPostResult() As String
-        Dim RStr As String
         Dim GPostStr As String = ""
 
         Dim C1 As Integer = paramcol.Count
@@ -32,8 +31,7 @@ Public Class ClsWebPost
 
         paramcol.Clear()
 
-        RStr = postdata(ServerUrl, GPostStr)
-        Return RStr
+        Return postdata(ServerUrl, GPostStr)
     End Function
 
     Public Function GetDt() As DataTable
