@@ -73,7 +73,7 @@ Public Class ClsWebPost
 
             Dim req As System.Net.WebRequest
             Dim resp As System.Net.WebResponse
-            Dim rStr As System.IO.StreamReader
+            Dim reader As System.IO.StreamReader
 
             req = System.Net.WebRequest.Create(New Uri(aspfileURL))
             req.Method = "POST"
@@ -89,9 +89,9 @@ Public Class ClsWebPost
 
             resp = req.GetResponse()
             Req_Stream = resp.GetResponseStream()
-            rStr = New System.IO.StreamReader(Req_Stream)
+            reader = New System.IO.StreamReader(Req_Stream)
 
-            postdata = rStr.ReadToEnd()
+            postdata = reader.ReadToEnd()
             resp.Close()
 
         Catch ex As Exception
