@@ -92,7 +92,7 @@ Public Class bsfcode
             i = i - 1
         End While
 
-        Dim j = ""
+        Dim decoded = ""
         Dim k
         For k = 1 To i \ 4 * 4 Step 4
             Dim c = decMap(Asc(Mid(scrambled, k + 0, 1)))
@@ -100,22 +100,22 @@ Public Class bsfcode
             Dim e = decMap(Asc(Mid(scrambled, k + 2, 1)))
             Dim f = decMap(Asc(Mid(scrambled, k + 3, 1)))
             ' And 255 drops the high bits so the shifted value fits in one byte.
-            j = j & Chr((c * 4 And 255) + (d \ 16 And 3))
-            j = j & Chr((d * 16 And 255) + (e \ 4 And 15))
-            j = j & Chr((e * 64 And 255) + (f And 63))
+            decoded = decoded & Chr((c * 4 And 255) + (d \ 16 And 3))
+            decoded = decoded & Chr((d * 16 And 255) + (e \ 4 And 15))
+            decoded = decoded & Chr((e * 64 And 255) + (f And 63))
         Next
 
         ' Two or three remaining symbols hold one or two bytes.
         If k < i Then
             Dim c = decMap(Asc(Mid(scrambled, k + 0, 1)))
             Dim d = decMap(Asc(Mid(scrambled, k + 1, 1)))
-            j = j & Chr((c * 4 And 255) + (d \ 16 And 3))
+            decoded = decoded & Chr((c * 4 And 255) + (d \ 16 And 3))
             If i Mod 4 = 3 Then
                 Dim e = decMap(Asc(Mid(scrambled, k + 2, 1)))
-                j = j & Chr((d * 16 And 255) + (e \ 4 And 15))
+                decoded = decoded & Chr((d * 16 And 255) + (e \ 4 And 15))
             End If
         End If
-        Return j
+        Return decoded
     End Function
 
 
