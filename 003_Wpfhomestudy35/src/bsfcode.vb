@@ -1,6 +1,3 @@
-Imports System
-
-
 Public Class bsfcode
     Dim MAP_INIT
     Dim encMap(63)
