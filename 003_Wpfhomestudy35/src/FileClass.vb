@@ -167,10 +167,8 @@ Friend Class FileClass
         Dim File As Object
         Dim Dummy As Byte
         Dim Length As Double
-        Dim FileNumber As Object
 
         Dim hFile As Integer
-        Dim ByteOffset As Integer
 
         If FileReal(strFileName) = False Then Exit Sub
         If Filelen_Renamed(strFileName) = 0 Then Exit Sub
@@ -205,7 +203,7 @@ Friend Class FileClass
         If hFile <> -1 Then
             ' Moving the pointer to Length and then calling SetEndOfFile cuts the file at that
             ' point.
-            ByteOffset = SetFilePointer(hFile, Length, 0, FILE_BEGIN)
+            Call SetFilePointer(hFile, Length, 0, FILE_BEGIN)
             Call SetEndOfFile(hFile)
             Call CloseHandle(hFile)
         End If
@@ -246,39 +244,36 @@ Friend Class FileClass
     ''' never overwritten; empty names do nothing. Errors from Rename, such as a missing source,
     ''' reach the caller.
     ''' </summary>
-    Public Sub ReName_Renamed(ByRef OldName As String, ByRef ReName_Renamed As String)
+    Public Sub ReName_Renamed(ByRef OldName As String, ByRef NewName As String)
 
 
-        If OldName = "" Or ReName_Renamed = "" Then
+        If OldName = "" Or NewName = "" Then
             Exit Sub
         End If
 
-        If FileReal(ReName_Renamed) = True Then
+        If FileReal(NewName) = True Then
             Exit Sub
         End If
 
-        Rename(OldName, ReName_Renamed)
+        Rename(OldName, NewName)
 
     End Sub
 
     ''' <summary>
-    ''' ReName_Renamed is joined to CW.OnlyFolderName(OldFullName) with a backslash, so it
+    ''' NewName is joined to CW.OnlyFolderName(OldFullName) with a backslash, so it
     ''' should be a name without a folder part.
     ''' </summary>
-    Public Sub ReName_Filename(ByRef OldFullName As String, ByRef ReName_Renamed As String)
+    Public Sub ReName_Filename(ByRef OldFullName As String, ByRef NewName As String)
 
-        If OldFullName = "" Or ReName_Renamed = "" Then Exit Sub
+        If OldFullName = "" Or NewName = "" Then Exit Sub
 
 
-        If FileReal(CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed) = True Then Exit Sub
+        If FileReal(CW.OnlyFolderName(OldFullName) & "\" & NewName) = True Then Exit Sub
 
         ' Either a folder or a file may be renamed; if neither exists, nothing happens.
         If PathExists(OldFullName) = False And FileReal(OldFullName) = False Then Exit Sub
 
-        Dim PathName As String
-        PathName = OldFullName
-
-        Rename(PathName, CW.OnlyFolderName(OldFullName) & "\" & ReName_Renamed)
+        Rename(OldFullName, CW.OnlyFolderName(OldFullName) & "\" & NewName)
 
     End Sub
 
@@ -288,7 +283,6 @@ Friend Class FileClass
         ' Turns a media file name into dash-separated parts. With the default gubun, "1집 01 -
         ' Title.MP3" becomes "01-Title-MP3", because the extension dot also turns into a
         ' separator. txt is ByRef, so the caller's string is changed by the first steps.
-        Dim ch, Result As String
         Dim I As Integer
 
         ' 제목부분은 숨긴다....
@@ -301,8 +295,7 @@ Friend Class FileClass
         ' the later Replace calls turn dashes next to spaces into gubun.
         If gubun = "" Then gubun = "-"
 
-        Dim SilDatelen, j As Integer
-        Dim SilDatestr As String
+        Dim j As Integer
 
         Dim ReStr As String
         Dim ChageFirst As String
@@ -311,7 +304,6 @@ Friend Class FileClass
         For j = 20 To 1 Step -1 ' 1~20 지자ㅣ
             If InStr(txt, j & "집") Then
                 txt = Replace(txt, j & "집", "")
-                SilDatestr = j & "집"
             End If
         Next
 
@@ -350,8 +342,7 @@ Friend Class FileClass
         ReStr = Replace(ReStr, "- ", gubun) ' - - 를 공백으로
 
         '빈칸 제거...........
-        Dim tempw As String = "--"
-        ReStr = Word_Trim(ReStr, tempw, gubun) ' - - 를 공백으로
+        ReStr = Word_Trim(ReStr, "--", gubun) ' - - 를 공백으로
         ReStr = Trim(ReStr)
 
         '=============================================================================================
@@ -411,7 +402,7 @@ Friend Class FileClass
         ' Lists the full paths of the files, then of the direct subfolders (no recursion),
         ' each followed by a null character. This is the null-separated form SHFileOperation
         ' reads in pFrom, but the list ends with a single null.
-        Dim dirs, rets, subdir, dirfile As Object
+        Dim dirs, subdir, dirfile As Object
         Dim Allfilelist As String
         Dim Fso, fld As Object
 
@@ -609,9 +600,7 @@ NoFile:
     ''' SW_SHOWNORMAL.
     ''' </summary>
     Public Sub RunShellExecute(ByRef sFile As Object)
-        Dim ret As Integer
         Dim hWnd As Integer
-        Dim RC As Integer
         Dim m_Vstring As String
         Dim m_Nstring As String
 
@@ -619,7 +608,7 @@ NoFile:
         m_Vstring = "Open"
         m_Nstring = sFile
 
-        RC = ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, 1)
+        Call ShellExecute(hWnd, m_Vstring, m_Nstring, vbNullString, vbNullString, SW_SHOWNORMAL)
 
     End Sub
 
@@ -844,7 +833,6 @@ NoDelete:
         Fso = CreateObject("scripting.filesystemobject")
         Folder = Fso.GetFolder(FolderName)
         FileCollection = Folder.files
-        Dim searchstr, tempstr As String
 
         For Each file In FileCollection
             DoEvent()
@@ -916,8 +904,6 @@ NoMakeDir:
     End Sub
 
     Public Sub CloseAllFiles()
-        Dim F As Short
-
         On Error Resume Next
         ' Reset closes every file opened with FileOpen anywhere in the program, not only those
         ' opened by this class.
@@ -930,7 +916,6 @@ NoMakeDir:
     Public Sub TxtSave(ByRef strFileName As String, ByRef txt As String)
         Dim objFSO As Object
 
-        Dim objFile As Object
         Dim objTS As Object
         Try
             ' An empty txt leaves any existing file untouched.
@@ -1113,29 +1098,28 @@ BadFolder:
         ' "dkssud" into "안녕". The first pass maps keys to jamo, and the second pass joins the
         ' jamo into syllables.
         Dim i As Integer
-        Dim Mode As Integer
+        Dim SyllableBase As Integer
         ' 0xAC00 (44032) is the code of 가, the first precomposed Hangul syllable; every
         ' syllable is an offset from it.
-        Mode = CType(&HAC00, VariantType)
+        SyllableBase = &HAC00
 
         Dim HanenOk As String
-        Dim HanchOs, Han10, Han28, HanBa As String
+        Dim HanchOs, Initials, Medials As String
         Dim ChHanii As String
         Dim Eng As String
-        Dim To20 As String
+        Dim Finals As String
 
         '''초성
         HanenOk = ""
         HanchOs = ""
-        HanBa = ""
         ChHanii = ""
-        ' Han10, Han28 and To20 follow the Unicode order of initials, medials and finals. The
+        ' Initials, Medials and Finals follow the Unicode order of their jamo. The
         ' syllable arithmetic depends on every position, so none of these strings may be
         ' reordered or shortened.
-        Han10 = "ㄱㄲㄴㄷㄸㄹㅁㅂㅃㅅㅆㅇㅈㅉㅊㅋㅌㅍㅎ"
+        Initials = "ㄱㄲㄴㄷㄸㄹㅁㅂㅃㅅㅆㅇㅈㅉㅊㅋㅌㅍㅎ"
 
         '''중성
-        Han28 = "ㅏㅐㅑㅒㅓㅔㅕㅖㅗㅘㅙㅚㅛㅜㅝㅞㅟㅠㅡㅢㅣ"
+        Medials = "ㅏㅐㅑㅒㅓㅔㅕㅖㅗㅘㅙㅚㅛㅜㅝㅞㅟㅠㅡㅢㅣ"
 
         Eng = "koiojpuPhhkhohlynnpnPnlbmmll"
 
@@ -1144,7 +1128,7 @@ BadFolder:
         '21 - 0 / 1 * 21 = 0
         '22 - 0 (22 - 1) = 0
         'U11B0 = 19
-        To20 = " ㄱㄲㄳㄴㄵㄶㄷㄹㄺㄻㄼㄽㄾㄿㅀㅁㅂㅄㅅㅆㅇㅈㅊㅋㅌㅍㅎ"
+        Finals = " ㄱㄲㄳㄴㄵㄶㄷㄹㄺㄻㄼㄽㄾㄿㅀㅁㅂㅄㅅㅆㅇㅈㅊㅋㅌㅍㅎ"
 
         Dim tempchar As String
         For i = 1 To Len(intxt)
@@ -1342,16 +1326,7 @@ BadFolder:
 
         '모음전까지 앞에있는거...........
         Dim tempUni As String
-        Dim temp1 As String
-        Dim usebackspaceCheck As String ''두개
-        Dim use3backspaceCheck As String ''두개 다음이 모음일때
-        Dim usebackspace21AcheckChar As String
-        Dim use8Check As String
-        Dim usepicCheck As String
-        Dim useACchar As VariantType
-        Dim useBACompChar As VariantType
-        Dim use20AcheckChar As VariantType
-        Dim Del, DelMod, DelB As VariantType
+        Dim InitialIdx, MedialIdx, FinalIdx As VariantType
         '모음전 한번에 해결하기 힘들어 중간에 있는것 먼저해결.
         '뺀음으로서 앞쪽에 '+' '-'기호 붙는것 방지.....
         Dim t As Integer = Len(HanchOs)
@@ -1359,7 +1334,7 @@ BadFolder:
         ' Vowels before the first consonant cannot start a syllable. They are collected into
         ' HanenOk, cut from HanchOs, and put back in front of the result as bare jamo.
         For i = 1 To t
-            If InStr(Han28, Mid(HanchOs, i, 1)) > 0 Then
+            If InStr(Medials, Mid(HanchOs, i, 1)) > 0 Then
                 HanenOk = HanenOk & Mid(HanchOs, i, 1)
             Else
                 HanchOs = Mid(HanchOs, i)
@@ -1376,17 +1351,15 @@ BadFolder:
             ' consonant becomes the final only when the character after it is not a vowel. So
             ' in ㅇㅏㄴㄴㅕ the first ㄴ closes 안 and the second starts 녀.
             For i = 1 To Len(HanchOs)
-                If InStr(Han28, Mid(HanchOs, i, 1)) > 0 Then
-                    If InStr(To20, Mid(HanchOs, i + 1, 1)) > 0 And (InStr(Han10, Mid(HanchOs, i + 2, 1)) > 0 Or
+                If InStr(Medials, Mid(HanchOs, i, 1)) > 0 Then
+                    If InStr(Finals, Mid(HanchOs, i + 1, 1)) > 0 And (InStr(Initials, Mid(HanchOs, i + 2, 1)) > 0 Or
                   Trim(Mid(HanchOs, i + 2, 1)) = "" Or CheckHan(Trim(Mid(HanchOs, i + 2, 1))) = False) Then
                         ' With a consonant also at the third place after the vowel, the two
                         ' consonants may form a double final such as ㄺ, and both are consumed.
                         ' Otherwise only the first becomes the final and the second starts the
                         ' next syllable.
-                        If InStr(Han10, Mid(HanchOs, i + 3, 1)) > 0 Then
+                        If InStr(Initials, Mid(HanchOs, i + 3, 1)) > 0 Then
                             tempUni = tempUni & Mid(HanchOs, i, 1)
-                            Dim Listtest As String
-                            Listtest = Mid(HanchOs, i + 1, 2)
 
                             Select Case (Mid(HanchOs, i + 1, 2))
                                 Case "ㄱㅅ"
@@ -1434,23 +1407,23 @@ BadFolder:
                         tempUni = tempUni & Mid(HanchOs, i, 1)
                     End If
 
-                    ' Each part becomes its index in its own list: Han10 for the initial (0 to
-                    ' 18), Han28 for the medial (0 to 20) and To20 for the final (0 to 27,
+                    ' Each part becomes its index in its own list: Initials for the initial (0 to
+                    ' 18), Medials for the medial (0 to 20) and Finals for the final (0 to 27,
                     ' where the leading space counts as 0, no final). A part that is not found
                     ' is set to Nothing, which counts as 0 in the sum.
-                    Del = InStr(Han10, Mid(tempUni, 1, 1)) - 1
-                    If (Del < 0) Then
-                        Del = Nothing
+                    InitialIdx = InStr(Initials, Mid(tempUni, 1, 1)) - 1
+                    If (InitialIdx < 0) Then
+                        InitialIdx = Nothing
                     End If
 
-                    DelMod = InStr(Han28, Mid(tempUni, 2, 1)) - 1
+                    MedialIdx = InStr(Medials, Mid(tempUni, 2, 1)) - 1
 
-                    If (DelMod < 0) Then
-                        DelMod = Nothing
+                    If (MedialIdx < 0) Then
+                        MedialIdx = Nothing
                     End If
 
-                    DelB = InStr(To20, Mid(tempUni, 3, 1)) - 1
-                    If DelB < 0 Then DelB = Nothing
+                    FinalIdx = InStr(Finals, Mid(tempUni, 3, 1)) - 1
+                    If FinalIdx < 0 Then FinalIdx = Nothing
 
 
                     ' When the final slot holds a space, the space was used up as "no final",
@@ -1462,10 +1435,10 @@ BadFolder:
                         ' × 28 + final, where 588 = 21 medials × 28 finals. For example, "gks"
                         ' gives ㅎ = 18, ㅏ = 0 and ㄴ = 4, so 44032 + 10584 + 0 + 4 = 54620,
                         ' which is U+D55C, 한.
-                        EngToHanTo = EngToHanTo & ChrW(Mode + (Del * 588) + (DelMod * 28) + (DelB)) & " "
+                        EngToHanTo = EngToHanTo & ChrW(SyllableBase + (InitialIdx * 588) + (MedialIdx * 28) + (FinalIdx)) & " "
 
                     Else
-                        EngToHanTo = EngToHanTo & ChrW(Mode + (Del * 588) + (DelMod * 28) + (DelB))
+                        EngToHanTo = EngToHanTo & ChrW(SyllableBase + (InitialIdx * 588) + (MedialIdx * 28) + (FinalIdx))
                     End If
                     tempUni = ""
                 Else
@@ -1515,7 +1488,6 @@ BadFolder:
     Public Function ColGetNotUsedidx(ByRef Col As Collection, subidxnotuse As Integer, ByRef arrtemp() As Byte, Optional ByVal CheckFull As Boolean = False, Optional sp As Integer = 1, Optional ep As Integer = 1, Optional ByVal sequence As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         If Col.Count <= 0 Then
             tempidx = 1 ' 1 Or 0?
@@ -1527,9 +1499,6 @@ BadFolder:
         If ep = 1 Then
             ep = itemcount
         End If
-
-        Dim temp As Integer
-        temp = 1
 
         tempidx = 1
 
@@ -1579,7 +1548,6 @@ BadFolder:
     Public Function LVGetNotUsedidx(ByRef LV As System.Windows.Forms.ListView, subidx As Integer, ByRef arrtemp() As Integer, Optional ByVal CheckFull As Boolean = False, Optional sp As Integer = 0, Optional ep As Integer = 0, Optional ByVal sequence As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         If LV.Items.Count <= 0 Then
             tempidx = 0 ' 1 Or 0?
@@ -1592,11 +1560,6 @@ BadFolder:
         If ep = 0 Then
             ep = itemcount - 1
         End If
-
-        Dim temp As Integer
-        temp = 0
-        Dim lvitem As System.Windows.Forms.ListViewItem
-        lvitem = New System.Windows.Forms.ListViewItem
 
         tempidx = 0
 
@@ -1727,11 +1690,9 @@ BadFolder:
     Public Function LVGetNotUsedidxS(LV As System.Windows.Forms.ListView, subidx As Integer, ByRef arrtemp() As Byte, Optional ByVal CheckFull As Boolean = False) As Integer
         Dim I As Integer
         Dim tempidx As Integer
-        Dim isfind As Boolean
 
         Dim itemcount As Integer
         Dim filledcount As Integer
-        Dim lvitem As System.Windows.Forms.ListViewItem
 
         If LV.Items.Count <= 0 Then
             tempidx = 0 ' 1 Or 0?
@@ -1740,7 +1701,6 @@ BadFolder:
 
         itemcount = LV.Items.Count
         filledcount = 0
-        lvitem = New System.Windows.Forms.ListViewItem
 
         For I = 0 To LV.Items.Count - 1
             ' Byte slots are compared with the string "1" through numeric conversion.
@@ -1764,7 +1724,6 @@ BadFolder:
             I = 0
             Randomize(Now.Second)
             I = Int((LV.Items.Count - 1) * Rnd())
-            lvitem = LV.Items(I)
             LVGetNotUsedidxS = I
 
             If arrtemp(I) = 0 Then
