@@ -7,23 +7,23 @@ Public Class ClsQdata
     '우선시작
     Public Sub Set_PrePare_Test(BookCode As Double)
 
-        Dim [MyClass] As New ClsMysql
-        [MyClass].Connection_103("qdb")
+        Dim MyConnect As New ClsMysql
+        MyConnect.Connection_103("qdb")
 
         Dim Sql As String
         Sql = String.Format("Select *  From bookcode Where SchooTopID = '{0}' and idx = {1}", Replace(PreSchoolId_Var, "'", "''"), BookCode)
-        If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") Then
+        If MyConnect.OpenRecordSetMy(Sql, "Table", "", "") Then
 
-            If [MyClass].myDTable.Rows.Count > 0 Then
+            If MyConnect.myDTable.Rows.Count > 0 Then
                 ' Zero or missing counts fall back to 1000 questions and 5 minutes. If no bookcode
                 ' row matches, the previous limits stay in force.
-                If DbVal([MyClass].myDTable.Rows(0)("TestQCnt")) > 0 Then
-                    Tset.Mod_Tset.TQCntLimit = DbVal([MyClass].myDTable.Rows(0)("TestQCnt"))
+                If DbVal(MyConnect.myDTable.Rows(0)("TestQCnt")) > 0 Then
+                    Tset.Mod_Tset.TQCntLimit = DbVal(MyConnect.myDTable.Rows(0)("TestQCnt"))
                 Else
                     Tset.Mod_Tset.TQCntLimit = 1000
                 End If
-                If DbVal([MyClass].myDTable.Rows(0)("TestMin")) > 0 Then
-                    Tset.Mod_Tset.Test_TimeLimitSec = DbVal([MyClass].myDTable.Rows(0)("TestMin")) * 60
+                If DbVal(MyConnect.myDTable.Rows(0)("TestMin")) > 0 Then
+                    Tset.Mod_Tset.Test_TimeLimitSec = DbVal(MyConnect.myDTable.Rows(0)("TestMin")) * 60
                 Else
                     Tset.Mod_Tset.Test_TimeLimitSec = 5 * 60
                 End If
@@ -45,8 +45,8 @@ Public Class ClsQdata
         ' The table is replaced first, so if the query fails the caller gets an empty table
         ' without the extra columns.
         TargetDT = New DataTable("Table")
-        Dim [MyClass] As New ClsMysql
-        [MyClass].Connection_103("qdb")
+        Dim MyConnect As New ClsMysql
+        MyConnect.Connection_103("qdb")
 
         Dim Qfrom As Double = SplanDtr("Start")
 
@@ -64,9 +64,9 @@ Public Class ClsQdata
             ' 10 of each.
             Sql = String.Format("(Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 0  order by rand() limit {3}) Union (Select bookdata.*  From bookdata Where (BookName = '{0}') and (errcnt <= 0 or errcnt is null) and sharenum = 1  order by rand() limit {3}) Order by sharenum", {Replace(BookName, "'", "''"), Qfrom, Qto, Tset.Mod_Tset.TQCntLimit \ 2})
         End If
-        If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") Then
+        If MyConnect.OpenRecordSetMy(Sql, "Table", "", "") Then
 
-            TargetDT = [MyClass].myDTable
+            TargetDT = MyConnect.myDTable
             ' These five columns must match the list in New, because both build the cached tq.xs
             ' schema.
             TargetDT.Columns.Add(New DataColumn("Qnum", Type.GetType("System.Int32")))
@@ -188,14 +188,14 @@ Public Class ClsQdata
     End Sub
 
     Private Sub ErrSend(idx As Double)
-        Dim [MyClass] As New ClsMysql
-        [MyClass].Connection_103("qdb")
+        Dim MyConnect As New ClsMysql
+        MyConnect.Connection_103("qdb")
         ' IFNULL makes the first report set errcnt to 1 and start errreport. Each entry is
         ' user-date-message followed by a line break.
         Dim Sql As String = "update bookdata set errcnt = IFNULL(errcnt,0) + 1, errreport = concat(IFNULL(errreport,"""") , '{1}') Where idx = {0}"
 
         Sql = String.Format(Sql, idx, Replace(var_RealUsername, "'", "''") + "-" + Now.ToShortDateString + "-" + Replace("이미지 다운로드 오류", "'", "''") & Chr(13) & Chr(10))
-        If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") Then
+        If MyConnect.OpenRecordSetMy(Sql, "Table", "", "") Then
 
         End If
     End Sub
@@ -282,10 +282,10 @@ Public Class ClsQdata
         Sql = String.Format("INSERT INTO result (userid, mark, studytime, ctime,SchooTopID, ClassName,OCnt,XCnt,TCnt,getpoint,BookName,pg,bookcode, NameIndex) VALUES('{0}', {1}, {2}, now(), '{3}', '{4}',{5},{6},{7},{8},'{9}',{10}, {11},'{12}');",
                             {Replace(var_RealUsername, "'", "''"), mark, studytime, Replace(PreSchoolId_Var, "'", "''"), Replace(Tset.Mod_Tset.var_ClassName, "'", "''"), OCnt, XCnt, TCnt, getpont, BookName.Replace("'", "''"), pg, bcode, Replace(Tset.Mod_Tset.nowNameindex, "'", "''")})
 
-        Dim [MyClass] As New ClsMysql
-        [MyClass].Connection_103("userstore")
+        Dim MyConnect As New ClsMysql
+        MyConnect.Connection_103("userstore")
 
-        If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") = True Then
+        If MyConnect.OpenRecordSetMy(Sql, "Table", "", "") = True Then
             Save_Result = True
         Else
             MsgBox("성적 저장실패 ", MsgBoxStyle.Critical)
@@ -310,12 +310,12 @@ Public Class ClsQdata
             Sql = String.Format("insert into odaball (schootopid, userid, regdate, qidx) values ('{0}','{1}',now(), {2} );", Replace(Pre_UserID, "'", "''"), Replace(userid, "'", "''"), qidx)
         End If
         If Sql <> "" Then
-            Dim [MyClass] As New ClsMysql
-            [MyClass].Connection_103("imtstore")
+            Dim MyConnect As New ClsMysql
+            MyConnect.Connection_103("imtstore")
 
             ' All inserts go in one batch.
-            [MyClass].OpenRecordSetMy(Sql, "imtstore", "", "")
-            [MyClass].CloseRecordSet()
+            MyConnect.OpenRecordSetMy(Sql, "imtstore", "", "")
+            MyConnect.CloseRecordSet()
         End If
 
 
@@ -325,13 +325,13 @@ Public Class ClsQdata
 
         ' Builds tq.xs from one bookdata row plus the five added columns when the file is missing.
         If FC.FileReal(My.Application.Info.DirectoryPath & "\tq.xs") = False Then
-            Dim [MyClass] As New ClsMysql
-            [MyClass].Connection_103("qdb")
+            Dim MyConnect As New ClsMysql
+            MyConnect.Connection_103("qdb")
 
             Dim Sql As String
             Sql = String.Format("Select bookdata.*  From bookdata limit 1")
-            If [MyClass].OpenRecordSetMy(Sql, "Table", "", "") Then
-                With [MyClass].myDTable
+            If MyConnect.OpenRecordSetMy(Sql, "Table", "", "") Then
+                With MyConnect.myDTable
 
                     .TableName = "qdb"
                     .Columns.Add(New DataColumn("Qnum", Type.GetType("System.Int32")))
