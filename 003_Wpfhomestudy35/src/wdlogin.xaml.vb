@@ -28,7 +28,6 @@ Class WdLogin
         TbUserID.IsEnabled = False
         TbPassWd.IsEnabled = False
         BtLogin.IsEnabled = False
-        Dim bsf1 As New bsfcode()
 
         OnLoginBool1 = False
         OnLoginBool2 = False
